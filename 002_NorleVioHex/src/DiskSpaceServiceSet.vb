@@ -1,6 +1,7 @@
 Imports NorleVio.HexUtils
 Imports System.Data.SqlClient
 Imports System.Collections.Specialized
+Imports NorleVio.Hex.NorleVio.HEX.DiskSpace
 
 ''' <summary>
 ''' Holds one package's disk-usage services, keyed by the service's integer "idc".

@@ -2,6 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Collections
 Imports System.Collections.Specialized
 Imports System.Reflection
+Imports System.DirectoryServices
 
 
 ''' <summary>
@@ -36,7 +37,7 @@ Imports System.Reflection
 
     Sub New()
         MyBase.New(False)
-        If Not Hex.HexObj.ModuleAvailable("php") Then
+        If Not ModuleAvailable("php") Then
             Throw New Exception("Module Unavailable")
         End If
         Try

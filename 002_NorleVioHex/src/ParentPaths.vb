@@ -13,7 +13,7 @@ Imports System.Reflection
     Private oWebsite As Object
     Sub New()
         MyBase.New(False)
-        If Not Hex.HexObj.ModuleAvailable("parent") Then
+        If Not ModuleAvailable("parent") Then
             Throw New Exception("Module Unavailable")
         End If
         oWebsite = CreateObject("HELM.CWebsite")

@@ -200,7 +200,7 @@ Friend Class aLicence
 			intNbr = intNbr + Asc(Mid(arrSegments(3), intChr, 1))
 		Next
 		intNbr = intNbr / 7
-		strResult = Hex(intNbr * Version.CRC)
+		strResult = Conversion.Hex(intNbr * Version.CRC)
 		If Len(strResult) < 4 Then
 			strResult = strResult & strResult
 		End If
@@ -210,7 +210,7 @@ Friend Class aLicence
 		If strResult = arrSegments(4) Then
 			Return (True)
 		End If
-		strResult = Hex(intNbr * MASTERKEY_CRC)
+		strResult = Conversion.Hex(intNbr * MASTERKEY_CRC)
 		If Len(strResult) < 4 Then
 			strResult = strResult & strResult
 		End If
@@ -259,12 +259,12 @@ Friend Class aLicence
 		Dim result As System.String
 		Dim asciiResult As System.String
 		For x = 0 To byteHash.GetUpperBound(0)
-			If Hex(byteHash(x)).Length = 2 Then
-				result += Hex(byteHash(x))
+			If Conversion.Hex(byteHash(x)).Length = 2 Then
+				result += Conversion.Hex(byteHash(x))
 			Else
-				result = result & "0" & Hex(byteHash(x))
+				result = result & "0" & Conversion.Hex(byteHash(x))
 			End If
-			asciiResult = asciiResult & Hex(byteHash(x)) & ", "
+			asciiResult = asciiResult & Conversion.Hex(byteHash(x)) & ", "
 		Next
 
 		Return result

@@ -2,7 +2,7 @@
 ''' GetUse takes this as a plain Integer, so these numeric values must not change.
 ''' </summary>
 Friend Enum dBreakdownType
-    FULL = 2
+    ADVANCED = 2
     STANDARD = 1
     NONE = 0
 End Enum

@@ -71,7 +71,7 @@ Public Class HexConfig
                     "Initial Catalog=" & DBNode.GetAttribute("database") & ";" & _
                     "Integrated Security=SSPI"
             Case "sql"
-                ConnectionString = "Network Library=DBMSSOCN;Data Source=" & DBNode.GetAttribute("server") & ";" & _
+                ConnectionString = "Data Source=tcp:" & DBNode.GetAttribute("server") & ";" & _
                     "Initial Catalog=" & DBNode.GetAttribute("database") & ";" & _
                     "User ID=" & DBNode.GetAttribute("username") & ";" & _
                     "Password=" & Encryption.DecryptText(DBNode.GetAttribute("password"))

@@ -1,5 +1,6 @@
 Imports NorleVio.HexUtils
 Imports NorleVio.Hexsystem
+Namespace NorleVio.HEX.DiskSpace
 
 ''' <summary>
 ''' GetUse returns one domain's usage for this service; the set adds these up.
@@ -48,3 +49,4 @@ Public Interface iDiskSpaceMail
 
     Sub SetConfig(ByVal Autodetect As Boolean, ByVal Location1 As String, ByVal Location2 As String, ByVal Location3 As String, ByVal Location4 As String, ByVal Location5 As String)
 End Interface
+End Namespace

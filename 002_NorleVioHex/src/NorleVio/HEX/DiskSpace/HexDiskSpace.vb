@@ -315,11 +315,11 @@ Namespace NorleVio.HEX.DiskSpace
                 ' The instance name is only read when autodetecting. When it is set, the port is
                 ' not used, and manual configuration always connects by host and port.
                 If Me._InstanceName.Length > 0 Then
-                    Me.SQLConn = New Data.SqlClient.SqlConnection("Network Library=DBMSSOCN;Data Source=" & Me._ServerHost & "\" & Me._InstanceName & ";User ID=" & Me._AuthName & ";Password=" & Me._AuthPassword)
+                    Me.SQLConn = New Data.SqlClient.SqlConnection("Data Source=tcp:" & Me._ServerHost & "\" & Me._InstanceName & ";User ID=" & Me._AuthName & ";Password=" & Me._AuthPassword)
                 Else
                     ' DBMSSOCN forces TCP/IP, and "host,port" is the SqlClient form for a fixed
                     ' TCP port.
-                    Me.SQLConn = New Data.SqlClient.SqlConnection("Network Library=DBMSSOCN;Data Source=" & Me._ServerHost & "," & Me._ServerPort & ";User ID=" & Me._AuthName & ";Password=" & Me._AuthPassword)
+                    Me.SQLConn = New Data.SqlClient.SqlConnection("Data Source=tcp:" & Me._ServerHost & "," & Me._ServerPort & ";User ID=" & Me._AuthName & ";Password=" & Me._AuthPassword)
                 End If
             End If
         End Sub

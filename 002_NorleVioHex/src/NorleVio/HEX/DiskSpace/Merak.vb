@@ -208,7 +208,7 @@ Namespace NorleVio.HEX.DiskSpace
 #End Region
 
 #Region "Public Properties and Methods"
-        Public ReadOnly Property Title() As String Implements NorleVio.Hex.NorleVio.HEX.DiskSpace.iDiskSpaceMail.Title
+        Public ReadOnly Property Title() As String Implements Global.NorleVio.Hex.NorleVio.HEX.DiskSpace.iDiskSpaceMail.Title
             Get
                 Return "merak"
             End Get

@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Imports NorleVio.Hex.NorleVio.HEX.Encryption
+Imports NorleVio.Hex.Encryption
 Imports System.Data.Odbc
 Namespace NorleVio.HEX.DiskSpace
 
@@ -166,7 +166,7 @@ Namespace NorleVio.HEX.DiskSpace
 #End Region
 
 #Region "Public Properties and Methods"
-        Public ReadOnly Property Title() As String Implements NorleVio.Hex.NorleVio.HEX.DiskSpace.iDiskSpaceDatabase.Title
+        Public ReadOnly Property Title() As String Implements Global.NorleVio.Hex.NorleVio.HEX.DiskSpace.iDiskSpaceDatabase.Title
             Get
                 Return "mysql"
             End Get

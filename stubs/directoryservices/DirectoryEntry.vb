@@ -1,0 +1,183 @@
+' Stand-in for IIS's metabase as seen through System.DirectoryServices (IIS and ADSI are not
+' on this machine). Only the members that hex.dll calls. The metabase is an XML file named by
+' the environment setting IIS_METABASE (else metabase.xml beside this library): nested <key
+' name="" class=""> elements for the path after "IIS:\\", each holding <property name="">
+' elements with one <value> per value. Property names match without regard to case, as IIS's do.
+Imports System.Xml
+
+Namespace System.DirectoryServices
+
+    Public Class DirectoryEntry
+        Private ReadOnly _Path As String()
+        Private ReadOnly _Node As XmlElement
+        Private ReadOnly _Properties As New PropertyCollection
+
+        Public Sub New(ByVal Path As String)
+            _Path = Path.Substring(Path.IndexOf(":"c) + 1).Split(New Char() {"\"c, "/"c}, StringSplitOptions.RemoveEmptyEntries)
+            _Node = FindKey(Load(), False)
+            If _Node Is Nothing Then Return
+            For Each Prop As XmlElement In _Node.SelectNodes("property")
+                For Each Value As XmlElement In Prop.SelectNodes("value")
+                    _Properties(Prop.GetAttribute("name")).Add(Value.InnerText)
+                Next
+            Next
+        End Sub
+
+        Private Shared ReadOnly Property File() As String
+            Get
+                Dim Name As String = Environment.GetEnvironmentVariable("IIS_METABASE")
+                If String.IsNullOrEmpty(Name) Then Name = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(DirectoryEntry).Assembly.Location), "metabase.xml")
+                Return Name
+            End Get
+        End Property
+
+        Private Shared Function Load() As XmlDocument
+            Dim Doc As New XmlDocument
+            If IO.File.Exists(File) Then Doc.Load(File) Else Doc.LoadXml("<metabase/>")
+            Return Doc
+        End Function
+
+        Private Function FindKey(ByVal Doc As XmlDocument, ByVal Create As Boolean) As XmlElement
+            Dim Node As XmlElement = Doc.DocumentElement
+            For Each Name As String In _Path
+                Dim Child As XmlElement = Nothing
+                For Each Key As XmlElement In Node.SelectNodes("key")
+                    If String.Equals(Key.GetAttribute("name"), Name, StringComparison.OrdinalIgnoreCase) Then Child = Key
+                Next
+                If Child Is Nothing Then
+                    If Not Create Then Return Nothing
+                    Child = Doc.CreateElement("key")
+                    Child.SetAttribute("name", Name)
+                    Node.AppendChild(Child)
+                End If
+                Node = Child
+            Next
+            Return Node
+        End Function
+
+        Public ReadOnly Property Name() As String
+            Get
+                Return _Path(_Path.Length - 1)
+            End Get
+        End Property
+
+        Public ReadOnly Property SchemaClassName() As String
+            Get
+                If _Node Is Nothing Then Return ""
+                Return _Node.GetAttribute("class")
+            End Get
+        End Property
+
+        Public ReadOnly Property Properties() As PropertyCollection
+            Get
+                Return _Properties
+            End Get
+        End Property
+
+        Public ReadOnly Property Children() As IEnumerable
+            Get
+                Dim List As New ArrayList
+                If _Node IsNot Nothing Then
+                    For Each Key As XmlElement In _Node.SelectNodes("key")
+                        List.Add(New DirectoryEntry("IIS:\\" & String.Join("\", _Path) & "\" & Key.GetAttribute("name")))
+                    Next
+                End If
+                Return List
+            End Get
+        End Property
+
+        ''' <summary>Writes the properties read or set through this entry back to the file.</summary>
+        Public Sub CommitChanges()
+            Dim Doc As XmlDocument = Load()
+            Dim Node As XmlElement = FindKey(Doc, True)
+            For Each Name As String In _Properties.Names
+                For Each Old As XmlElement In Node.SelectNodes("property")
+                    If String.Equals(Old.GetAttribute("name"), Name, StringComparison.OrdinalIgnoreCase) Then Node.RemoveChild(Old)
+                Next
+                Dim Prop As XmlElement = Doc.CreateElement("property")
+                Prop.SetAttribute("name", Name)
+                For Each Value As Object In _Properties(Name)
+                    Prop.AppendChild(Doc.CreateElement("value")).InnerText = CStr(Value)
+                Next
+                Node.AppendChild(Prop)
+            Next
+            Doc.Save(File)
+        End Sub
+    End Class
+
+    Public Class PropertyCollection
+        Private ReadOnly Items As New Collections.Specialized.ListDictionary(StringComparer.OrdinalIgnoreCase)
+
+        Default Public ReadOnly Property Item(ByVal Name As String) As PropertyValueCollection
+            Get
+                If Not Items.Contains(Name) Then Items(Name) = New PropertyValueCollection
+                Return Items(Name)
+            End Get
+        End Property
+
+        Public Function Contains(ByVal Name As String) As Boolean
+            Return Items.Contains(Name) AndAlso Item(Name).Count > 0
+        End Function
+
+        Friend ReadOnly Property Names() As ICollection
+            Get
+                Return Items.Keys
+            End Get
+        End Property
+    End Class
+
+    Public Class PropertyValueCollection
+        Implements IEnumerable
+        Private ReadOnly Values As New ArrayList
+
+        ''' <summary>Setting the index just past the end adds a value.</summary>
+        Default Public Property Item(ByVal Index As Integer) As Object
+            Get
+                Return Values(Index)
+            End Get
+            Set(ByVal Value As Object)
+                If Index = Values.Count Then Values.Add(Value) Else Values(Index) = Value
+            End Set
+        End Property
+
+        ''' <summary>One value alone, several as an array; an array set replaces them all.</summary>
+        Public Property Value() As Object
+            Get
+                If Values.Count = 0 Then Return Nothing
+                If Values.Count = 1 Then Return Values(0)
+                Return Values.ToArray
+            End Get
+            Set(ByVal NewValue As Object)
+                Values.Clear()
+                If TypeOf NewValue Is Array Then
+                    Values.AddRange(DirectCast(NewValue, Array))
+                ElseIf NewValue IsNot Nothing Then
+                    Values.Add(NewValue)
+                End If
+            End Set
+        End Property
+
+        Public ReadOnly Property Count() As Integer
+            Get
+                Return Values.Count
+            End Get
+        End Property
+
+        Public Function Add(ByVal Value As Object) As Integer
+            Return Values.Add(Value)
+        End Function
+
+        Public Sub Remove(ByVal Value As Object)
+            Values.Remove(Value)
+        End Sub
+
+        Public Sub Clear()
+            Values.Clear()
+        End Sub
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Values.ToArray.GetEnumerator
+        End Function
+    End Class
+
+End Namespace
