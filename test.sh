@@ -1,0 +1,15 @@
+#!/usr/bin/env bash
+# Builds every part, stand-in and the tests, then runs the tests under Mono.
+set -e
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+dotnet build tests/HexTests.vbproj -nologo -v q -clp:ErrorsOnly
+cd tests/bin/Debug/net48
+status=0
+mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" HexTests.dll -noshadow -xml results.xml "$@" || status=$?
+python3 - <<'PY'
+import xml.etree.ElementTree as ET
+a = ET.parse("results.xml").getroot().find("assembly")
+print(f"{int(a.get('passed'))} passed, {int(a.get('failed')) + int(a.get('errors', 0))} failed, {int(a.get('skipped'))} skipped")
+PY
+exit $status

@@ -1,0 +1,150 @@
+Imports System.Data.SqlClient
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports Microsoft.Win32
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' What the control panel's machine holds for hex.dll, made once per test run in a folder of its
+''' own: Mono's registry, the SQL Server stand-in with the panel's and hex.dll's tables, config.xml
+''' and the hex folder. Licensed state is put into the process by reflection, behind the check.
+''' </summary>
+Public Module Host
+    Public Root As String
+    Public HexDir As String
+    Public Port As Integer
+    ''' <summary>The web server's NetBIOS name: its admin shares fall under Root (MONO_IOMAP).</summary>
+    Public ServerName As String
+    Private Server As Process
+    Private ReadOnly Hex As Assembly = GetType(Global.NorleVio.Hex.Main).Assembly
+
+    Public Sub Start()
+        SyncLock Hex
+            If Root IsNot Nothing Then Return
+            Root = Path.Combine(Path.GetTempPath(), "hex-" & Guid.NewGuid.ToString("N").Substring(0, 8))
+            Directory.CreateDirectory(Root)
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"))
+            ServerName = Root.TrimStart("/"c).Replace("/", "\") & "\WEB1"
+            Dim Free As New TcpListener(Net.IPAddress.Loopback, 0)
+            Free.Start()
+            Port = CType(Free.LocalEndpoint, Net.IPEndPoint).Port
+            Free.Stop()
+            Server = Process.Start(New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlServerStub.exe"), Port & " " & Path.Combine(Root, "sql")) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Server.Kill()
+            Environment.SetEnvironmentVariable("HELM_CONNECTION", ConnectionString("helm"))
+            Environment.SetEnvironmentVariable("HELM_VERSION", "3.2.9")
+            Environment.SetEnvironmentVariable("IIS_METABASE", Path.Combine(Root, "metabase.xml"))
+            For Try_ As Integer = 1 To 100
+                Try
+                    Exec(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "helm.sql")))
+                    Exit For
+                Catch ex As SqlException When Try_ < 100
+                    Threading.Thread.Sleep(100)
+                End Try
+            Next
+
+            HexDir = Path.Combine(Root, "hex") & "/"
+            Directory.CreateDirectory(HexDir)
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "hex.sql"), HexDir & "hex.sql")
+            Dim Config As New Xml.XmlDocument
+            Config.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.xml"))
+            CType(Config.SelectSingleNode("/config/helmdb"), Xml.XmlElement).SetAttribute("server", "127.0.0.1," & Port)
+            CType(Config.SelectSingleNode("/config/paths"), Xml.XmlElement).SetAttribute("helm", Path.Combine(Root, "helm") & "/")
+            CType(Config.SelectSingleNode("/config/paths"), Xml.XmlElement).SetAttribute("hex", HexDir)
+            Config.Save(HexDir & "config.xml")
+            Registry.LocalMachine.CreateSubKey("SOFTWARE\PW New Media\Helm Extensions").SetValue("Location", HexDir)
+            Registry.LocalMachine.CreateSubKey("SOFTWARE\WebHostAutomation\Helm\SystemSettings").SetValue("SMTPServer", "127.0.0.1")
+
+            CreateObject("NorleVio.Hex.SystemFunctions").CreateDatabaseStructure()
+        End SyncLock
+    End Sub
+
+    Public Function ConnectionString(ByVal Catalog As String) As String
+        Return "Data Source=tcp:127.0.0.1," & Port & ";Initial Catalog=" & Catalog & ";User ID=hex;Password=hexpass"
+    End Function
+
+    ''' <summary>Runs SQL on the panel's database; values are @p0, @p1, ...</summary>
+    Public Function Exec(ByVal Sql As String, ByVal ParamArray Values As Object()) As Integer
+        Using Cn As New SqlConnection(ConnectionString("helm")), Cmd As SqlCommand = Command(Cn, Sql, Values)
+            Return Cmd.ExecuteNonQuery
+        End Using
+    End Function
+
+    Public Function Scalar(ByVal Sql As String, ByVal ParamArray Values As Object()) As Object
+        Using Cn As New SqlConnection(ConnectionString("helm")), Cmd As SqlCommand = Command(Cn, Sql, Values)
+            Return Cmd.ExecuteScalar
+        End Using
+    End Function
+
+    ''' <summary>The first column of every row, as text.</summary>
+    Public Function Column(ByVal Sql As String, ByVal ParamArray Values As Object()) As String()
+        Dim List As New List(Of String)
+        Using Cn As New SqlConnection(ConnectionString("helm")), Cmd As SqlCommand = Command(Cn, Sql, Values), Reader As SqlDataReader = Cmd.ExecuteReader
+            While Reader.Read
+                List.Add(Convert.ToString(Reader(0), Globalization.CultureInfo.InvariantCulture))
+            End While
+        End Using
+        Return List.ToArray
+    End Function
+
+    Private Function Command(ByVal Cn As SqlConnection, ByVal Sql As String, ByVal Values As Object()) As SqlCommand
+        Cn.Open()
+        Command = Cn.CreateCommand
+        Command.CommandText = Sql
+        For I As Integer = 0 To Values.Length - 1
+            Command.Parameters.AddWithValue("@p" & I, If(Values(I), DBNull.Value))
+        Next
+    End Function
+
+    ''' <summary>Inserts a row and returns its identity.</summary>
+    Public Function Insert(ByVal Sql As String, ByVal ParamArray Values As Object()) As Integer
+        Exec(Sql, Values)
+        Return CInt(Scalar("SELECT last_insert_rowid()"))
+    End Function
+
+    Private ReadOnly Property HexObjType() As Type
+        Get
+            Return Hex.GetType("NorleVio.Hex.HexObj")
+        End Get
+    End Property
+
+    ''' <summary>Drops hex.dll's shared configuration, so the next object reads config.xml anew (unlicensed).</summary>
+    Public Sub Reload(Optional ByVal PanelVersion As String = "3.2.9")
+        Start()
+        Environment.SetEnvironmentVariable("HELM_VERSION", PanelVersion)
+        HexObjType.GetField("Cfg", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
+        CreateObject("NorleVio.Hex.Main").Go()
+    End Sub
+
+    ''' <summary>Puts the licensed state of an edition into the process (tests begin behind the licence check).</summary>
+    Public Sub Licence(Optional ByVal ProductCode As String = "HPPROD1011")
+        Start()
+        Dim Cfg As Object = HexObjType.GetField("Cfg", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+        If Cfg Is Nothing Then
+            CreateObject("NorleVio.Hex.Main").Go()
+            Cfg = HexObjType.GetField("Cfg", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+        End If
+        Dim LicenceType As Type = Hex.GetType("NorleVio.Hex.aLicence")
+        Dim Node As Xml.XmlElement = New Xml.XmlDocument().CreateElement("licence")
+        Dim Licence As Object = Activator.CreateInstance(LicenceType, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Object() {Node}, Nothing)
+        Dim Versions As New Specialized.ListDictionary
+        Hex.GetType("NorleVio.Hex.ProductVersion").GetMethod("LoadVersions", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, New Object() {Versions})
+        Dim Modules As Object = LicenceType.GetField("AvailableModules", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Licence)
+        Versions(ProductCode).GetType().GetMethod("SetModules", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Versions(ProductCode), New Object() {Modules})
+        LicenceType.GetField("_Licenced", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Licence, True)
+        Cfg.GetType().GetField("_Licence", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Cfg, Licence)
+    End Sub
+
+    ''' <summary>The text hex.dll has written to error.log since Mark.</summary>
+    Public Function ErrorsSince(ByVal Mark As Long) As String
+        If Not File.Exists(HexDir & "error.log") Then Return ""
+        Dim Text As String = File.ReadAllText(HexDir & "error.log")
+        Return Text.Substring(CInt(Math.Min(Mark, Text.Length)))
+    End Function
+
+    Public Function ErrorMark() As Long
+        If Not File.Exists(HexDir & "error.log") Then Return 0
+        Return File.ReadAllText(HexDir & "error.log").Length
+    End Function
+End Module
