@@ -3,6 +3,7 @@
 set -e
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
+export MONO_REGISTRY_PATH="$(mktemp -d)/registry"
 dotnet build tests/HexTests.vbproj -nologo -v q -clp:ErrorsOnly
 cd tests/bin/Debug/net48
 status=0

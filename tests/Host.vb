@@ -24,7 +24,8 @@ Public Module Host
             If Root IsNot Nothing Then Return
             Root = Path.Combine(Path.GetTempPath(), "hex-" & Guid.NewGuid.ToString("N").Substring(0, 8))
             Directory.CreateDirectory(Root)
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"))
+            ' Programs that hex.dll starts see the environment that this process was started with.
+            If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"))
             ServerName = Root.TrimStart("/"c).Replace("/", "\") & "\WEB1"
             Dim Free As New TcpListener(Net.IPAddress.Loopback, 0)
             Free.Start()
@@ -46,18 +47,27 @@ Public Module Host
 
             HexDir = Path.Combine(Root, "hex") & "/"
             Directory.CreateDirectory(HexDir)
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "hex.sql"), HexDir & "hex.sql")
+            For Each Item As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
+                If Item.EndsWith(".dll") OrElse Item.EndsWith(".exe") OrElse Item.EndsWith(".sql") Then File.Copy(Item, HexDir & Path.GetFileName(Item))
+            Next
             Dim Config As New Xml.XmlDocument
             Config.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.xml"))
             CType(Config.SelectSingleNode("/config/helmdb"), Xml.XmlElement).SetAttribute("server", "127.0.0.1," & Port)
             CType(Config.SelectSingleNode("/config/paths"), Xml.XmlElement).SetAttribute("helm", Path.Combine(Root, "helm") & "/")
             CType(Config.SelectSingleNode("/config/paths"), Xml.XmlElement).SetAttribute("hex", HexDir)
             Config.Save(HexDir & "config.xml")
-            Registry.LocalMachine.CreateSubKey("SOFTWARE\PW New Media\Helm Extensions").SetValue("Location", HexDir)
-            Registry.LocalMachine.CreateSubKey("SOFTWARE\WebHostAutomation\Helm\SystemSettings").SetValue("SMTPServer", "127.0.0.1")
+            SetRegistry("SOFTWARE\PW New Media\Helm Extensions", "Location", HexDir)
+            SetRegistry("SOFTWARE\WebHostAutomation\Helm\SystemSettings", "SMTPServer", "127.0.0.1")
 
             CreateObject("NorleVio.Hex.SystemFunctions").CreateDatabaseStructure()
         End SyncLock
+    End Sub
+
+    ''' <summary>Sets a value under HKLM; closing the key writes it out for the programs hex.dll starts.</summary>
+    Public Sub SetRegistry(ByVal Key As String, ByVal Name As String, ByVal Value As String)
+        Using Opened As RegistryKey = Registry.LocalMachine.CreateSubKey(Key)
+            Opened.SetValue(Name, Value)
+        End Using
     End Sub
 
     Public Function ConnectionString(ByVal Catalog As String) As String
@@ -134,6 +144,11 @@ Public Module Host
         Versions(ProductCode).GetType().GetMethod("SetModules", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Versions(ProductCode), New Object() {Modules})
         LicenceType.GetField("_Licenced", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Licence, True)
         Cfg.GetType().GetField("_Licence", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Cfg, Licence)
+    End Sub
+
+    ''' <summary>Runs newssend.exe's start in this process, where the licensed state is.</summary>
+    Public Sub NewsSend()
+        Assembly.LoadFrom(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "newssend.exe")).GetType("NorleVio.Hex.NewsSend.NewsSend").GetMethod("Main", BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic).Invoke(Nothing, Nothing)
     End Sub
 
     ''' <summary>The text hex.dll has written to error.log since Mark.</summary>

@@ -471,7 +471,7 @@ Public Class Newsletter
             Dim rs As SqlDataReader = cmd.ExecuteReader
             rs.Read()
 
-            ID = rs("M_ID")
+            Me.ID = rs("M_ID")
             AccNum = rs("M_AccNum")
             FromName = rs("M_FromName")
             FromAddress = rs("M_FromAddress")

@@ -83,8 +83,8 @@ CREATE TABLE Hex_Messages (
  M_AccNum nvarchar(50) NOT NULL,
  M_Test bit NOT NULL DEFAULT 0,
  M_HTML bit NOT NULL DEFAULT 0,
- M_LogMsg ntext NULL,
- M_LogMail ntext NULL
+ M_LogMsg ntext NOT NULL DEFAULT '',
+ M_LogMail ntext NOT NULL DEFAULT ''
 )
 GO
 CREATE TABLE Hex_Send (
