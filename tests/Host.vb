@@ -16,6 +16,8 @@ Public Module Host
     Public Port As Integer
     ''' <summary>The web server's NetBIOS name: its admin shares fall under Root (MONO_IOMAP).</summary>
     Public ServerName As String
+    Public Const WebServer As String = "127.0.0.1"
+    Public ServerId As Integer
     Private Server As Process
     Private ReadOnly Hex As Assembly = GetType(Global.NorleVio.Hex.Main).Assembly
 
@@ -60,6 +62,7 @@ Public Module Host
             SetRegistry("SOFTWARE\WebHostAutomation\Helm\SystemSettings", "SMTPServer", "127.0.0.1")
 
             CreateObject("NorleVio.Hex.SystemFunctions").CreateDatabaseStructure()
+            ServerId = Insert("INSERT INTO Server (ServerNetBiosName, IPAddress) VALUES (@p0, @p1)", ServerName, WebServer)
         End SyncLock
     End Sub
 
@@ -109,9 +112,60 @@ Public Module Host
 
     ''' <summary>Inserts a row and returns its identity.</summary>
     Public Function Insert(ByVal Sql As String, ByVal ParamArray Values As Object()) As Integer
-        Exec(Sql, Values)
-        Return CInt(Scalar("SELECT last_insert_rowid()"))
+        Return CInt(Scalar(Sql & "; SELECT last_insert_rowid()", Values))
     End Function
+
+    ''' <summary>A panel domain on the web server, in a package of its own; returns its DomainId.</summary>
+    Public Function AddDomain(ByVal Name As String, Optional ByVal Account As String = "owner", Optional ByVal PlanId As Integer = 0) As Integer
+        Dim Package As Integer = Insert("INSERT INTO Package (AccountNumber, PackageTypeId, PlanId, FriendlyName, WebEnabled) VALUES (@p0, 1, @p1, @p2, 1)", Account, PlanId, Name & " package")
+        Return Insert("INSERT INTO HostDomain (DomainName, PackageId, ServerId, SiteIP, PhysicalPath, LogFilePath) VALUES (@p0, @p1, @p2, '192.0.2.10', @p3, @p4)", Name, Package, ServerId, "D:\sites\" & Name, "D:\logs\" & Name)
+    End Function
+
+    ''' <summary>Writes IIS's metabase: the web server's W3SVC with its DefaultDoc and the given site keys.</summary>
+    Public Sub Metabase(ByVal Sites As String)
+        File.WriteAllText(Environment.GetEnvironmentVariable("IIS_METABASE"), "<metabase><key name='" & WebServer & "'><key name='W3SVC'>" & Values("DefaultDoc", "Default.htm,Default.asp") & Sites & "</key></key></metabase>")
+    End Sub
+
+    ''' <summary>A site key with its ServerComment, its own properties and a Root holding RootProperties.</summary>
+    Public Function Site(ByVal Id As String, ByVal DomainName As String, ByVal RootProperties As String, Optional ByVal SiteProperties As String = "") As String
+        Return "<key name='" & Id & "' class='IIsWebServer'>" & Values("ServerComment", DomainName) & SiteProperties & "<key name='Root' class='IIsWebVirtualDir'>" & RootProperties & "</key></key>"
+    End Function
+
+    ''' <summary>A metabase property with these values.</summary>
+    Public Function Values(ByVal Name As String, ByVal ParamArray Items As String()) As String
+        Values = "<property name='" & Name & "'>"
+        For Each Item As String In Items
+            Values &= "<value>" & Security.SecurityElement.Escape(Item) & "</value>"
+        Next
+        Values &= "</property>"
+    End Function
+
+    ''' <summary>The values of a metabase property at a path below the web server's W3SVC.</summary>
+    Public Function MetabaseValues(ByVal KeyPath As String, ByVal Name As String) As String()
+        Dim Doc As New Xml.XmlDocument
+        Doc.Load(Environment.GetEnvironmentVariable("IIS_METABASE"))
+        Dim XPath As String = "/metabase/key[@name='" & WebServer & "']/key[@name='W3SVC']"
+        For Each Part As String In KeyPath.Split(New Char() {"/"c}, StringSplitOptions.RemoveEmptyEntries)
+            XPath &= "/key[@name='" & Part & "']"
+        Next
+        Dim List As New List(Of String)
+        For Each Node As Xml.XmlNode In Doc.SelectNodes(XPath & "/property[@name='" & Name & "']/value")
+            List.Add(Node.InnerText)
+        Next
+        Return List.ToArray
+    End Function
+
+    ''' <summary>Runs Body with hex.dll reading the panel's version as Version, licensed; then 3.2.9 again.</summary>
+    Public Sub WithPanelVersion(ByVal Version As String, ByVal Body As Action)
+        Reload(Version)
+        Licence()
+        Try
+            Body()
+        Finally
+            Reload()
+            Licence()
+        End Try
+    End Sub
 
     Private ReadOnly Property HexObjType() As Type
         Get

@@ -128,7 +128,8 @@ Namespace HELM
 
     Public Class CWebSite
         Private Shared Function Domain(ByVal DomainId As Object, ByVal Column As String) As Object
-            Return Scalar("SELECT " & Column & " FROM HostDomain LEFT JOIN Server ON Server.ServerId=HostDomain.ServerId WHERE DomainId=@p0", DomainId)
+            Domain = Scalar("SELECT " & Column & " FROM HostDomain LEFT JOIN Server ON Server.ServerId=HostDomain.ServerId WHERE DomainId=@p0", DomainId)
+            If TypeOf Domain Is DBNull Then Domain = ""
         End Function
 
         ''' <summary>The web server's address, as IIS paths name the server.</summary>
