@@ -11,6 +11,7 @@ mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.consol
 python3 - <<'PY'
 import xml.etree.ElementTree as ET
 a = ET.parse("results.xml").getroot().find("assembly")
-print(f"{int(a.get('passed'))} passed, {int(a.get('failed')) + int(a.get('errors', 0))} failed, {int(a.get('skipped'))} skipped")
+n = lambda k: int(a.get(k) or 0)
+print(f"{n('passed')} passed, {n('failed') + n('errors')} failed, {n('skipped')} skipped")
 PY
 exit $status

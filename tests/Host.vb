@@ -200,6 +200,44 @@ Public Module Host
         Cfg.GetType().GetField("_Licence", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Cfg, Licence)
     End Sub
 
+    Private MariaDbPort As Integer
+
+    ''' <summary>A MariaDB server of this run's own on 127.0.0.1 (any login); returns its port.</summary>
+    Public Function MariaDb() As Integer
+        If MariaDbPort <> 0 Then Return MariaDbPort
+        Dim Data As String = Path.Combine(Root, "mariadb")
+        Process.Start(New ProcessStartInfo("mariadb-install-db", "--no-defaults --user=root --datadir=" & Data) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}).WaitForExit()
+        Dim Free As New TcpListener(Net.IPAddress.Loopback, 0)
+        Free.Start()
+        Dim Port As Integer = CType(Free.LocalEndpoint, Net.IPEndPoint).Port
+        Free.Stop()
+        Dim Server As Process = Process.Start(New ProcessStartInfo("mariadbd", "--no-defaults --user=root --skip-grant-tables --bind-address=127.0.0.1 --port=" & Port & " --datadir=" & Data & " --socket=" & Data & ".sock --pid-file=" & Data & ".pid") With {.UseShellExecute = False, .RedirectStandardError = True})
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Server.Kill()
+        For Try_ As Integer = 1 To 100
+            Try
+                Using Cn As New Data.Odbc.OdbcConnection("Driver={mySQL};Server=127.0.0.1;Port=" & Port & ";Uid=root")
+                    Cn.Open()
+                End Using
+                Exit For
+            Catch ex As Data.Odbc.OdbcException When Try_ < 100
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        MariaDbPort = Port
+        Return Port
+    End Function
+
+    ''' <summary>Runs statements on the MariaDB server.</summary>
+    Public Sub MariaDbExec(ByVal ParamArray Statements As String())
+        Using Cn As New Data.Odbc.OdbcConnection("Driver={mySQL};Server=127.0.0.1;Port=" & MariaDb() & ";Uid=root"), Cmd As Data.Odbc.OdbcCommand = Cn.CreateCommand
+            Cn.Open()
+            For Each Statement As String In Statements
+                Cmd.CommandText = Statement
+                Cmd.ExecuteNonQuery()
+            Next
+        End Using
+    End Sub
+
     ''' <summary>Runs newssend.exe's start in this process, where the licensed state is.</summary>
     Public Sub NewsSend()
         Assembly.LoadFrom(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "newssend.exe")).GetType("NorleVio.Hex.NewsSend.NewsSend").GetMethod("Main", BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic).Invoke(Nothing, Nothing)

@@ -84,7 +84,7 @@ Class Firebird
     End Function
     Public Sub New(ByVal ServerIP As String, ByVal ServiceSetId As String, ByVal Config As HexConfig)
         Me.Config = Config
-        ServiceSetID = ServiceSetId
+        Me.ServiceSetID = ServiceSetId
         Dim StrRoot As String
         StrRoot = "C:\Program Files\Firebird\Firebird_1_5\Data\"
         Try

@@ -317,7 +317,7 @@ Namespace NorleVio.HEX.DiskSpace
                 If Me._InstanceName.Length > 0 Then
                     Me.SQLConn = New Data.SqlClient.SqlConnection("Data Source=tcp:" & Me._ServerHost & "\" & Me._InstanceName & ";User ID=" & Me._AuthName & ";Password=" & Me._AuthPassword)
                 Else
-                    ' DBMSSOCN forces TCP/IP, and "host,port" is the SqlClient form for a fixed
+                    ' The tcp: prefix forces TCP/IP, and "host,port" is the SqlClient form for a fixed
                     ' TCP port.
                     Me.SQLConn = New Data.SqlClient.SqlConnection("Data Source=tcp:" & Me._ServerHost & "," & Me._ServerPort & ";User ID=" & Me._AuthName & ";Password=" & Me._AuthPassword)
                 End If
