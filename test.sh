@@ -4,6 +4,13 @@ set -e
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 export MONO_REGISTRY_PATH="$(mktemp -d)/registry"
+# The updater's window needs a display: a virtual one when none is set.
+if [ -z "${DISPLAY:-}" ]; then
+  Xvfb :57 -screen 0 1024x768x24 -nolisten tcp > /dev/null 2>&1 &
+  xvfb=$!
+  trap 'kill $xvfb' EXIT
+  export DISPLAY=:57
+fi
 dotnet build tests/HexTests.vbproj -nologo -v q -clp:ErrorsOnly
 cd tests/bin/Debug/net48
 status=0

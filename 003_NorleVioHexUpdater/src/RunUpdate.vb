@@ -200,6 +200,7 @@ Class RunUpdate
         ' Any failure here is ignored, for example when a first install has no resources folder.
         ' The new resources are copied over the old ones either way.
         Try
+            System.IO.Directory.CreateDirectory(bkupString)
             CopyDir(New System.IO.DirectoryInfo(Installdata.getdata("path") & "resources\"), New System.IO.DirectoryInfo(bkupString))
         Catch
             'dont do anything with this. the file probably doesnt exist
