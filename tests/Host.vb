@@ -167,9 +167,10 @@ Public Module Host
         End Try
     End Sub
 
-    Private ReadOnly Property HexObjType() As Type
+    ''' <summary>hex.dll's shared configuration, HexObj.Cfg.</summary>
+    Private ReadOnly Property CfgField() As FieldInfo
         Get
-            Return Hex.GetType("NorleVio.Hex.HexObj")
+            Return Hex.GetType("NorleVio.Hex.HexObj").GetField("Cfg", BindingFlags.Static Or BindingFlags.NonPublic)
         End Get
     End Property
 
@@ -177,17 +178,17 @@ Public Module Host
     Public Sub Reload(Optional ByVal PanelVersion As String = "3.2.9")
         Start()
         Environment.SetEnvironmentVariable("HELM_VERSION", PanelVersion)
-        HexObjType.GetField("Cfg", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
+        CfgField.SetValue(Nothing, Nothing)
         CreateObject("NorleVio.Hex.Main").Go()
     End Sub
 
     ''' <summary>Puts the licensed state of an edition into the process (tests begin behind the licence check).</summary>
     Public Sub Licence(Optional ByVal ProductCode As String = "HPPROD1011")
         Start()
-        Dim Cfg As Object = HexObjType.GetField("Cfg", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+        Dim Cfg As Object = CfgField.GetValue(Nothing)
         If Cfg Is Nothing Then
             CreateObject("NorleVio.Hex.Main").Go()
-            Cfg = HexObjType.GetField("Cfg", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+            Cfg = CfgField.GetValue(Nothing)
         End If
         Dim LicenceType As Type = Hex.GetType("NorleVio.Hex.aLicence")
         Dim Node As Xml.XmlElement = New Xml.XmlDocument().CreateElement("licence")

@@ -4,10 +4,13 @@
 ''' </summary>
 Module COMPlus
 
-    Private Function Applications(ByVal Server As String) As Object
-        Dim Catalog As Object = CreateObject("COMAdmin.COMAdminCatalog")
+    Private Function Catalog(ByVal Server As String) As Object
+        Catalog = CreateObject("COMAdmin.COMAdminCatalog")
         If Server <> "" Then Catalog.Connect(Server)
-        Applications = Catalog.GetCollection("Applications")
+    End Function
+
+    Private Function Applications(ByVal Server As String) As Object
+        Applications = Catalog(Server).GetCollection("Applications")
         Applications.Populate()
     End Function
 
@@ -34,9 +37,7 @@ Module COMPlus
     End Sub
 
     Public Sub StopComPlusApplication(ByVal AppName As String, ByVal Server As String)
-        Dim Catalog As Object = CreateObject("COMAdmin.COMAdminCatalog")
-        If Server <> "" Then Catalog.Connect(Server)
-        Catalog.ShutdownApplication(AppName)
+        Catalog(Server).ShutdownApplication(AppName)
     End Sub
 
     Public Sub DelComPlusApplication(ByVal AppName As String, ByVal Server As String)
