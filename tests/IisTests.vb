@@ -13,15 +13,18 @@ Public Class IisTests
         Paths.Disable("", "", Id)
         Assert.False(Paths.Query("", "", Id))
 
-        Host.Metabase(Host.Site("7", "parent.example", Host.Values("AspEnableParentPaths", "False")))
+        Host.Metabase(Host.Site("7", "parent.example", "", Host.Values("AspEnableParentPaths", "True")))
         Host.WithPanelVersion("3.2.8", Sub()
                                            Dim Old As Object = CreateObject("NorleVio.Hex.ParentPaths")
-                                           Assert.False(Old.Query("7", Host.WebServer, Id))
-                                           Assert.True(Old.Enable("7", Host.WebServer, Id))
-                                           Assert.Equal(New String() {"True"}, Host.MetabaseValues("7/Root", "AspEnableParentPaths"))
                                            Assert.True(Old.Query("7", Host.WebServer, Id))
                                            Assert.True(Old.Disable("7", Host.WebServer, Id))
+                                           Assert.Equal(New String() {"False"}, Host.MetabaseValues("7/Root", "AspEnableParentPaths"))
                                            Assert.False(Old.Query("7", Host.WebServer, Id))
+                                           Assert.True(Old.Enable("7", Host.WebServer, Id))
+                                           Assert.True(Old.Query("7", Host.WebServer, Id))
+                                           ' A site that IIS does not have takes the code's error path and is not made.
+                                           Assert.False(Old.Enable("99", Host.WebServer, Id))
+                                           Assert.False(File.ReadAllText(Environment.GetEnvironmentVariable("IIS_METABASE")).Contains("'99'"))
                                        End Sub)
     End Sub
 
@@ -48,7 +51,7 @@ Public Class IisTests
         Host.WithPanelVersion("3.2.8", Sub()
                                            Dim Misc As Object = CreateObject("NorleVio.Hex.Misc")
                                            Assert.Equal("Default.htm,Default.asp", Misc.GetDefaultDefaultDocuments("olddocs.example", Host.WebServer))
-                                           Assert.Equal("", Misc.GetDefaultDocuments("olddocs.example", "8", Host.WebServer))
+                                           Assert.Equal("Default.htm,Default.asp", Misc.GetDefaultDocuments("olddocs.example", "8", Host.WebServer))
                                            Misc.AddDocument("olddocs.example", "8", Host.WebServer, "index.php", "Default.htm")
                                            Assert.Equal(New String() {"index.php,Default.htm,Default.asp"}, Host.MetabaseValues("8/Root", "DefaultDoc"))
                                            Misc.MoveDocument("olddocs.example", "8", Host.WebServer, "Default.asp", True)
@@ -60,6 +63,7 @@ Public Class IisTests
                                            Assert.Equal("nd", Misc.GetDefaultDocuments("olddocs.example", "8", Host.WebServer))
                                            Misc.ReturnToDefaultDocuments("olddocs.example", "8", Host.WebServer)
                                            Assert.Empty(Host.MetabaseValues("8/Root", "DefaultDoc"))
+                                           Assert.Equal("Default.htm,Default.asp", Misc.GetDefaultDocuments("olddocs.example", "8", Host.WebServer))
                                        End Sub)
     End Sub
 
@@ -94,7 +98,7 @@ Public Class IisTests
         Dim PhpService As Integer = Host.Insert("INSERT INTO Service (ServiceName, ServerId, ServiceTypeId, InterfaceId) VALUES ('PHP', @p0, 3, 0)", Host.ServerId)
         Host.Exec("INSERT INTO ServiceSet_Service (ServiceSetId, ServiceId) VALUES (@p0, @p1); INSERT INTO HostDomain_ServiceSet (DomainId, ServiceSetId) VALUES (@p2, @p0)", PhpSet, PhpService, Id)
         Host.Exec("INSERT INTO ServiceProperty (ServiceId, PropertyName, PropertyValue) VALUES (@p0, 'PHPScriptProcessor', 'C:\php4\php.exe')", PhpService)
-        Host.Metabase(Host.Site("11", "php.example", Host.Values("ScriptMaps", ".asp,C:\asp.dll,1", ".php,C:\php4\php.exe,5,GET,POST")))
+        Host.Metabase(Host.Site("11", "php.example", "", Host.Values("ScriptMaps", ".asp,C:\asp.dll,1", ".php,C:\php4\php.exe,5,GET,POST")))
 
         Dim Php As Object = CreateObject("NorleVio.Hex.PHPChanger")
         Assert.Equal(New String() {"Default PHP Version"}, Host.Column("SELECT P_Title FROM Hex_PHP WHERE P_Map='DEFAULT' AND P_Server=@p0", Host.ServerName))

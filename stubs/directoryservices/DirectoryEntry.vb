@@ -3,6 +3,8 @@
 ' the environment setting IIS_METABASE (else metabase.xml beside this library): nested <key
 ' name="" class=""> elements for the path after "IIS:\\", each holding <property name="">
 ' elements with one <value> per value. Property names match without regard to case, as IIS's do.
+' A key shows, for an inheritable property that it does not set, the nearest parent's values;
+' an entry for a key that does not exist fails, as IIS's do, when it is read or committed.
 Imports System.Xml
 
 Namespace System.DirectoryServices
@@ -11,17 +13,29 @@ Namespace System.DirectoryServices
         Private ReadOnly _Path As String()
         Private ReadOnly _Node As XmlElement
         Private ReadOnly _Properties As New PropertyCollection
+        ' The properties of hex.dll's that IIS lets a key inherit.
+        Private Shared ReadOnly Inheritable As String() = {"DefaultDoc", "AspEnableParentPaths", "ScriptMaps", "HttpRedirect"}
 
         Public Sub New(ByVal Path As String)
             _Path = Path.Substring(Path.IndexOf(":"c) + 1).Split(New Char() {"\"c, "/"c}, StringSplitOptions.RemoveEmptyEntries)
-            _Node = FindKey(Load(), False)
-            If _Node Is Nothing Then Return
-            For Each Prop As XmlElement In _Node.SelectNodes("property")
-                For Each Value As XmlElement In Prop.SelectNodes("value")
-                    _Properties(Prop.GetAttribute("name")).Add(Value.InnerText)
+            _Node = FindKey(Load())
+            Dim Key As XmlElement = _Node
+            Do While Key IsNot Nothing AndAlso Key.Name = "key"
+                For Each Prop As XmlElement In Key.SelectNodes("property")
+                    Dim Name As String = Prop.GetAttribute("name")
+                    If Key IsNot _Node AndAlso (_Properties.Contains(Name) OrElse Not Array.Exists(Inheritable, Function(I) String.Equals(I, Name, StringComparison.OrdinalIgnoreCase))) Then Continue For
+                    For Each Value As XmlElement In Prop.SelectNodes("value")
+                        _Properties(Name).Values.Add(Value.InnerText)
+                    Next
                 Next
-            Next
+                Key = TryCast(Key.ParentNode, XmlElement)
+            Loop
         End Sub
+
+        ''' <summary>What IIS throws for a key that does not exist.</summary>
+        Private Shared Function NotFound() As Runtime.InteropServices.COMException
+            Return New Runtime.InteropServices.COMException("The system cannot find the path specified.", &H80070003)
+        End Function
 
         Private Shared ReadOnly Property File() As String
             Get
@@ -37,19 +51,14 @@ Namespace System.DirectoryServices
             Return Doc
         End Function
 
-        Private Function FindKey(ByVal Doc As XmlDocument, ByVal Create As Boolean) As XmlElement
+        Private Function FindKey(ByVal Doc As XmlDocument) As XmlElement
             Dim Node As XmlElement = Doc.DocumentElement
             For Each Name As String In _Path
                 Dim Child As XmlElement = Nothing
                 For Each Key As XmlElement In Node.SelectNodes("key")
                     If String.Equals(Key.GetAttribute("name"), Name, StringComparison.OrdinalIgnoreCase) Then Child = Key
                 Next
-                If Child Is Nothing Then
-                    If Not Create Then Return Nothing
-                    Child = Doc.CreateElement("key")
-                    Child.SetAttribute("name", Name)
-                    Node.AppendChild(Child)
-                End If
+                If Child Is Nothing Then Return Nothing
                 Node = Child
             Next
             Return Node
@@ -70,6 +79,7 @@ Namespace System.DirectoryServices
 
         Public ReadOnly Property Properties() As PropertyCollection
             Get
+                If _Node Is Nothing Then Throw NotFound()
                 Return _Properties
             End Get
         End Property
@@ -86,14 +96,18 @@ Namespace System.DirectoryServices
             End Get
         End Property
 
-        ''' <summary>Writes the properties read or set through this entry back to the file.</summary>
+        ''' <summary>Writes the properties set or changed through this entry to its key; one left
+        ''' empty is removed from the key, which then inherits it again.</summary>
         Public Sub CommitChanges()
+            If _Node Is Nothing Then Throw NotFound()
             Dim Doc As XmlDocument = Load()
-            Dim Node As XmlElement = FindKey(Doc, True)
+            Dim Node As XmlElement = FindKey(Doc)
             For Each Name As String In _Properties.Names
+                If Not _Properties(Name).Changed Then Continue For
                 For Each Old As XmlElement In Node.SelectNodes("property")
                     If String.Equals(Old.GetAttribute("name"), Name, StringComparison.OrdinalIgnoreCase) Then Node.RemoveChild(Old)
                 Next
+                If _Properties(Name).Count = 0 Then Continue For
                 Dim Prop As XmlElement = Doc.CreateElement("property")
                 Prop.SetAttribute("name", Name)
                 For Each Value As Object In _Properties(Name)
@@ -128,7 +142,8 @@ Namespace System.DirectoryServices
 
     Public Class PropertyValueCollection
         Implements IEnumerable
-        Private ReadOnly Values As New ArrayList
+        Friend ReadOnly Values As New ArrayList
+        Friend Changed As Boolean
 
         ''' <summary>Setting the index just past the end adds a value.</summary>
         Default Public Property Item(ByVal Index As Integer) As Object
@@ -136,6 +151,7 @@ Namespace System.DirectoryServices
                 Return Values(Index)
             End Get
             Set(ByVal Value As Object)
+                Changed = True
                 If Index = Values.Count Then Values.Add(Value) Else Values(Index) = Value
             End Set
         End Property
@@ -148,6 +164,7 @@ Namespace System.DirectoryServices
                 Return Values.ToArray
             End Get
             Set(ByVal NewValue As Object)
+                Changed = True
                 Values.Clear()
                 If TypeOf NewValue Is Array Then
                     Values.AddRange(DirectCast(NewValue, Array))
@@ -164,14 +181,17 @@ Namespace System.DirectoryServices
         End Property
 
         Public Function Add(ByVal Value As Object) As Integer
+            Changed = True
             Return Values.Add(Value)
         End Function
 
         Public Sub Remove(ByVal Value As Object)
+            Changed = True
             Values.Remove(Value)
         End Sub
 
         Public Sub Clear()
+            Changed = True
             Values.Clear()
         End Sub
 
