@@ -141,6 +141,46 @@ Public Class DiskSpaceTests
     End Sub
 
     <Fact>
+    Public Sub ASetWithEnabledDisabledAndNewServicesKeepsEachAcrossReadsAndSaves()
+        Dim SetId As Integer = Host.Insert("INSERT INTO ServiceSet (ServiceTypeId, ServiceSetName) VALUES (2, 'shared')")
+        Dim Ids As New Dictionary(Of String, Integer)
+        For Each Item As Object() In New Object()() {New Object() {"me", 7}, New Object() {"mk", 10}, New Object() {"hm", 60}}
+            Ids(CStr(Item(0))) = Host.Insert("INSERT INTO Service (ServiceName, ServerId, ServiceTypeId, InterfaceId) VALUES (@p0, @p1, 2, @p2)", "Shared " & CStr(Item(0)), Host.ServerId, Item(1))
+            Host.Exec("INSERT INTO ServiceSet_Service (ServiceSetId, ServiceId) VALUES (@p0, @p1)", SetId, Ids(CStr(Item(0))))
+        Next
+        Dim Disk As Object = CreateObject("NorleVio.Hex.DiskSpace")
+        Disk.MailEnabled()
+        Disk.ReadServices()
+        Dim Listed As New List(Of String)
+        Disk.FirstService()
+        While Disk.NextService()
+            Listed.Add(Disk.ServiceTitle())
+        End While
+        Assert.Contains("Shared me", Listed)
+        Assert.Contains("Shared mk", Listed)
+
+        ' MailEnable enabled and Merak disabled in one panel set; hMailServer stays unconfigured.
+        Disk.SetMailInfo(CStr(Ids("me")), True, False, "D:\me", "", "", "", "")
+        Disk.SetMailInfo(CStr(Ids("mk")), False, False, "D:\merak", "", "", "", "")
+        Disk.SaveConfig()
+        Disk = CreateObject("NorleVio.Hex.DiskSpace")
+        Disk.ReadServices()
+        Disk.GetService(CStr(Ids("mk")))
+        Assert.False(Disk.ServiceEnabled())
+        Assert.Equal("D:\merak", Disk.MailServiceLocation1())
+        ' Saving back the settings that were read leaves the enabled service enabled.
+        Disk.GetService(CStr(Ids("me")))
+        Disk.SetMailInfo(CStr(Ids("me")), Disk.ServiceEnabled(), False, Disk.MailServiceLocation1(), "", "", "", "")
+        Disk.SaveConfig()
+        Disk = CreateObject("NorleVio.Hex.DiskSpace")
+        Disk.ReadServices()
+        Disk.GetService(CStr(Ids("me")))
+        Assert.True(Disk.ServiceEnabled())
+        Assert.Equal("D:\me", Disk.MailServiceLocation1())
+        Host.Exec("DELETE FROM ServiceSet_Service WHERE ServiceSetId=@p0; DELETE FROM Service WHERE ServiceName LIKE 'Shared %'; DELETE FROM ServiceSet WHERE ServiceSetId=@p0", SetId)
+    End Sub
+
+    <Fact>
     Public Sub ADomainIsMeasuredByEveryMeasurerInEachBreakdown()
         DiskPanel.Configure(2)
         Dim Disk As Object = CreateObject("NorleVio.Hex.DiskSpace")

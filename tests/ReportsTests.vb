@@ -44,6 +44,12 @@ Public Class ReportsTests
         Report.CustomerDiskSpaceReport("rep_www", "", True)
         Assert.True(Report.PageCount >= 2)
         Assert.Single(Walk(Report, "AccountNumber"))
+
+        ' A page past the last one lists nothing and counts only the rows there are.
+        Report.StartAtPage = 5
+        Report.CustomerDiskSpaceReport("rep_www,rep_mail", "repres", False)
+        Assert.Equal(2, Report.PageCount)
+        Assert.Empty(Walk(Report, "AccountNumber"))
     End Sub
 
     <Fact>

@@ -223,7 +223,7 @@ Imports setacl
         ' A service whose set is still unknown is moved to a disabled set when disabled, so
         ' the choice is recorded and saved with the config.
         If Service.Enabled Or (UnknownServiceSets.Contains(Service.ServiceSet.Id) And Not Enabled) Then
-            If Not Enabled Or UnknownServiceSets.Contains(Service.ServiceSet.Id) Then
+            If Not Enabled Then
                 ' Removal comes first, and the target set is looked up again by ID afterwards,
                 ' so an existing set with that ID is reused rather than replaced.
                 Service.ServiceSet.Remove(Service.ID)
@@ -361,6 +361,7 @@ Imports setacl
                                 ' The service must be in the set before the ServiceObj is
                                 ' built, because its constructor reads the service object back
                                 ' through ServiceSet.ServiceClass.
+                                UnknownServiceSet.Remove(ServiceID)
                                 UnknownServiceSet.Add(ServiceID, NewService)
                                 Services.Add(ServiceID, New ServiceObj(UnknownServiceSet, ServiceID, RS("ServiceName").Value, InterfaceID, Cfg.TheLicence))
                             End If
@@ -448,14 +449,17 @@ Imports setacl
         Dim ServiceSetId As String
         While Not ServiceSetRS.EOF
             ServiceSetId = ServiceSetRS("ServiceSetId").Value
-            ' A set listed under both enabled and disabled is taken as enabled.
+            ' A set listed under both enabled and disabled goes into both dictionaries; it is
+            ' unknown only when neither lists it.
             If EnabledTempSets.Contains(ServiceSetId) Then
                 EnabledServiceSets.Add(ServiceSetId, EnabledTempSets(ServiceSetId))
                 EnabledTempSets.Remove(ServiceSetId)
-            ElseIf DisabledTempSets.Contains(ServiceSetId) Then
+            End If
+            If DisabledTempSets.Contains(ServiceSetId) Then
                 DisabledServiceSets.Add(ServiceSetId, DisabledTempSets(ServiceSetId))
                 DisabledTempSets.Remove(ServiceSetId)
-            Else
+            End If
+            If Not EnabledServiceSets.Contains(ServiceSetId) And Not DisabledServiceSets.Contains(ServiceSetId) Then
                 UnknownServiceSets.Add(ServiceSetId, New DiskSpaceServiceSet(ServiceSetId, False))
             End If
             ServiceSetRS.MoveNext()

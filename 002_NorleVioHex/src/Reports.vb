@@ -175,9 +175,9 @@ Imports System.Data.SqlClient
 
             ' Paging happens on the client. Rows before the requested page are read and thrown
             ' away, but still counted, so ItemCount ends up as the full row count. For
-            ' example, with PageSize 25 and StartAtPage 3, 50 rows are skipped.
+            ' example, with PageSize 25 and StartAtPage 3, up to 50 rows are skipped.
             For i = 1 To PageSize * (StartAtPage - 1)
-                oReader.Read()
+                If Not oReader.Read() Then Exit For
                 ItemCount += 1
             Next
             Dim MaxDiskSpace As Double
@@ -282,7 +282,7 @@ Imports System.Data.SqlClient
             Dim oReader As SqlDataReader = oCommand.ExecuteReader()
 
             For i = 1 To PageSize * (StartAtPage - 1)
-                oReader.Read()
+                If Not oReader.Read() Then Exit For
                 ItemCount += 1
             Next
             Dim MaxDiskSpace As Double
@@ -400,7 +400,7 @@ Imports System.Data.SqlClient
             Dim oReader As SqlDataReader = oCommand.ExecuteReader()
 
             For i = 1 To PageSize * (StartAtPage - 1)
-                oReader.Read()
+                If Not oReader.Read() Then Exit For
                 ItemCount += 1
             Next
             While oReader.Read = True
