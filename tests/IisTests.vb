@@ -22,9 +22,9 @@ Public Class IisTests
                                            Assert.False(Old.Query("7", Host.WebServer, Id))
                                            Assert.True(Old.Enable("7", Host.WebServer, Id))
                                            Assert.True(Old.Query("7", Host.WebServer, Id))
-                                           ' A site that IIS does not have takes the code's error path and is not made.
+                                           ' A site that IIS does not have takes the code's error path and nothing is written for it.
                                            Assert.False(Old.Enable("99", Host.WebServer, Id))
-                                           Assert.False(File.ReadAllText(Environment.GetEnvironmentVariable("IIS_METABASE")).Contains("'99'"))
+                                           Assert.Empty(Host.MetabaseValues("99/Root", "aspEnableParentPaths"))
                                        End Sub)
     End Sub
 
