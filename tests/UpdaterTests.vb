@@ -13,7 +13,7 @@ Public Class UpdaterTests
         Dim Payload As String = Path.Combine(Work, "payload")
         Dim Install As String = Path.Combine(Work, "install") & "/"
         Directory.CreateDirectory(Path.Combine(Payload, "resources", "images"))
-        Directory.CreateDirectory(Install & "resources")
+        Directory.CreateDirectory(Install)
         For Each Name As String In New String() {"NorleVioHexUpdater.exe", "NorleVioHexExternalUpdateCode.dll", "ComAdminStub.dll", "hex.dll", "hex.sql"}
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Name), Path.Combine(Payload, Name))
         Next
@@ -24,7 +24,6 @@ Public Class UpdaterTests
         Next
         File.WriteAllText(Path.Combine(Payload, "resources", "page.asp"), "new page")
         File.WriteAllText(Path.Combine(Payload, "resources", "images", "logo.gif"), "logo")
-        File.WriteAllText(Install & "resources/page.asp", "old page")
         Host.SetRegistry("SOFTWARE\PW New Media\Helm Extensions", "Version", "1.1.0")
         Host.SetRegistry("SOFTWARE\PW New Media\HelmTools\Products", "Hex", Install)
         Dim Catalog As String = Path.Combine(Work, "complus.xml")
@@ -33,24 +32,30 @@ Public Class UpdaterTests
         Dim Start As New ProcessStartInfo("mono", """" & Path.Combine(Payload, "NorleVioHexUpdater.exe") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         Start.EnvironmentVariables("COMPLUS_CATALOG") = Catalog
         Start.EnvironmentVariables("MONO_REGISTRY_PATH") = Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")
-        Using Updater As Process = Process.Start(Start)
-            Dim Shown As String = ""
-            For I As Integer = 1 To 300
-                Shown = Windows()
-                If Shown.Contains("""Helm Extensions Update Error""") OrElse Updater.HasExited Then Exit For
-                Threading.Thread.Sleep(100)
-            Next
-            If Not Updater.HasExited Then Updater.Kill()
-            Assert.Contains("""Helm Extensions Update Error""", Shown)
-            Assert.Contains("""Helm Extensions Update""", Shown)
-        End Using
+        Dim Run As Action = Sub()
+                                Using Updater As Process = Process.Start(Start)
+                                    Dim Shown As String = ""
+                                    For I As Integer = 1 To 300
+                                        Shown = Windows()
+                                        If Shown.Contains("""Helm Extensions Update Error""") OrElse Updater.HasExited Then Exit For
+                                        Threading.Thread.Sleep(100)
+                                    Next
+                                    If Not Updater.HasExited Then Updater.Kill()
+                                    Assert.Contains("""Helm Extensions Update Error""", Shown)
+                                    Assert.Contains("""Helm Extensions Update""", Shown)
+                                End Using
+                            End Sub
 
+        ' A first install has no resources folder yet; a second run backs up the old resources.
+        Run()
+        Assert.Equal("new page", File.ReadAllText(Install & "resources/page.asp"))
+        File.WriteAllText(Install & "resources/page.asp", "old page")
+        Run()
         Assert.True(File.Exists(Install & "hex.dll"))
         Assert.Equal("intergration.exe", File.ReadAllText(Install & "reintergrate.exe"))
         Assert.Equal("new page", File.ReadAllText(Install & "resources/page.asp"))
         Assert.Equal("logo", File.ReadAllText(Install & "resources/images/logo.gif"))
-        Dim Backup As String = Directory.GetDirectories(Install & "backups", "resources_*")(0)
-        Assert.Equal("old page", File.ReadAllText(Path.Combine(Backup, "page.asp")))
+        Assert.Contains(Directory.GetDirectories(Install & "backups", "resources_*"), Function(Backup) File.Exists(Path.Combine(Backup, "page.asp")) AndAlso File.ReadAllText(Path.Combine(Backup, "page.asp")) = "old page")
 
         Dim Saved As New Xml.XmlDocument
         Saved.Load(Catalog)

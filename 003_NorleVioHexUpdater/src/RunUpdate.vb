@@ -28,6 +28,7 @@ Class RunUpdate
             regKeyIn = regKey.CreateSubKey("Helm Extensions")
 
             CurrentVersion = CStr(regKeyIn.GetValue("Version"))
+            regKeyIn.Close() : regKey.Close() : helm.Close()
 
             Output("Updating from " & CurrentVersion)
 
@@ -125,6 +126,7 @@ Class RunUpdate
         Output("    ... HKEY_LOCAL_MACHINE\SOFTWARE\PW New Media\HelmTools\Products\Hex")
         ' The install path is recorded as the "Hex" value under HelmTools\Products.
         regKeyIn3.SetValue("Hex", (Installdata.getdata("path")))
+        regKeyIn3.Close() : regKeyIn2.Close() : regKeyIn.Close() : regKey.Close() : helm.Close()
 
     End Sub
 
@@ -205,8 +207,9 @@ Class RunUpdate
         Catch
             'dont do anything with this. the file probably doesnt exist
         End Try
-        ' CopyDir creates only subfolders, so the top-level destination folder has to exist
-        ' already. Existing files are overwritten.
+        ' CopyDir creates only subfolders, so the top-level destination folder is created
+        ' first, for a first install. Existing files are overwritten.
+        System.IO.Directory.CreateDirectory(Installdata.getdata("path") & "resources")
         CopyDir(New System.IO.DirectoryInfo(source & "resources"), New System.IO.DirectoryInfo(Installdata.getdata("path") & "resources\"))
 
     End Sub
@@ -644,7 +647,8 @@ Class RunUpdate
         ret = LookupAccountSid(Nothing, lSid, Name, name_len, _
            domName, dom_len, peUse)
 
-        Return Name
+        ' name_len comes back as the length of the name, without the terminator and padding.
+        Return Left(Name, name_len)
 
     End Function
 
