@@ -31,7 +31,7 @@ Public Class DiskPanel
         Write(Path.Combine(Mail, "md", "disk.example", "joe", "1.msg"), 1024)
         Write(Path.Combine(Mail, "hm", "disk.example", "joe", "1.eml"), 3072)
         Write(Path.Combine(Mail, "mk", "disk.example", "joe", "1.tmp"), 1024)
-        Write(Path.Combine(Mail, "mk", "disk.example", "joe", "1.imap"), 1024)
+        Write(Path.Combine(Mail, "mk", "disk.example", "joe", "1.imap"), 1536)
         Write(Path.Combine(Mail, "im", "disk.example", "Users", "joe", "box"), 2048)
         Write(Path.Combine(Mail, "sm", "disk.example", "Users", "joe", "1.eml"), 1024)
         Write(Path.Combine(Mail, "sm", "disk.example", "Users", "joe", "1.grp"), 1024)
@@ -43,7 +43,8 @@ Public Class DiskPanel
         Write(Path.Combine(Host.Root, "FB", "C$", "Program Files", "Firebird", "Firebird_1_5", "Data", "diskdb_f.fdb"), 4096)
         Write(Path.Combine(Host.Root, "sql", "diskdb_s.mdf"), 16384)
         Write(Path.Combine(Host.Root, "sql", "diskdb_s_log.ldf"), 8192)
-        Host.MariaDbExec("CREATE DATABASE diskdb_a", "CREATE TABLE diskdb_a.t (id int PRIMARY KEY) ENGINE=InnoDB", "CREATE DATABASE diskdb_b", "CREATE TABLE diskdb_b.t (id int PRIMARY KEY) ENGINE=InnoDB")
+        Write(Path.Combine(Host.Root, "sql", "diskdb_t.mdf"), 8192)
+        Host.MariaDbExec("CREATE DATABASE diskdb_a", "CREATE TABLE diskdb_a.t (id int PRIMARY KEY) ENGINE=InnoDB", "CREATE VIEW diskdb_a.v AS SELECT id FROM diskdb_a.t", "CREATE DATABASE diskdb_b", "CREATE TABLE diskdb_b.t (id int PRIMARY KEY) ENGINE=InnoDB")
 
         ' kind, interface, service type, server, database name, database type
         For Each Item As Object() In New Object()() {
@@ -59,6 +60,8 @@ Public Class DiskPanel
             Services(CStr(Item(0))) = ServiceId
         Next
         Host.Exec("INSERT INTO ServiceProperty (ServiceId, PropertyName, PropertyValue) VALUES (@p0, 'DBODBCDriver', '3.51')", Services("mysql351"))
+        ' A SQL Server database without a log file, and a Firebird one whose file is gone.
+        Host.Exec("INSERT INTO UserDatabase (DomainId, DBType, DBName, ServiceSetId) SELECT DomainId, DBType, 'diskdb_t', ServiceSetId FROM UserDatabase WHERE DBName='diskdb_s'; INSERT INTO UserDatabase (DomainId, DBType, DBName, ServiceSetId) SELECT DomainId, DBType, 'diskdb_gone', ServiceSetId FROM UserDatabase WHERE DBName='diskdb_f'")
     End Sub
 
     ''' <summary>Enables every measurer through the COM class, as the configuration page does, and saves.</summary>
@@ -186,26 +189,36 @@ Public Class DiskSpaceTests
         Dim Disk As Object = CreateObject("NorleVio.Hex.DiskSpace")
         Disk.ProcessDomains()
         Dim Use As Object = Disk.CalculateDiskspaceUse(DiskPanel.DomainId)
-        Assert.Equal(72D, CDec(Use.Additional))
-        Assert.Equal(81D, CDec(Use.Total))
-        Assert.Equal(New String() {"access=1/1", "fb=4/1", "logs=2/1", "mail=12/6", "mysql=32/2", "other=2/1", "sql2000=16/1", "sql2000_log=8/1", "wwwroot=4/1"}, DiskPanel.Rows())
-        Assert.Equal(New String() {"72"}, Host.Column("SELECT CAST(D_DiskSpaceToAdd AS INT) FROM Hex_Domains WHERE D_DomainName='disk.example'"))
+        Assert.Equal(80.5D, CDec(Use.Additional))
+        Assert.Equal(89.5D, CDec(Use.Total))
+        Assert.Equal(New String() {"access=1/1", "fb=4/2", "logs=2/1", "mail=12/6", "mysql=32/2", "other=2/1", "sql2000=24/2", "sql2000_log=8/2", "wwwroot=4/1"}, DiskPanel.Rows())
+        Assert.Equal(New String() {"5"}, Host.Column("SELECT SUM(D_Count) FROM Hex_DiskSpace WHERE D_DomainName='disk.example' AND D_ItemType='mail'"))
+        Assert.Equal(New String() {"80"}, Host.Column("SELECT CAST(D_DiskSpaceToAdd AS INT) FROM Hex_Domains WHERE D_DomainName='disk.example'"))
         Disk.Close()
 
         DiskPanel.Configure(1)
         Disk = CreateObject("NorleVio.Hex.DiskSpace")
-        Assert.Equal(72D, CDec(Disk.CalculateDiskspaceUse(DiskPanel.DomainId).Total))
-        Assert.Equal(New String() {"fb=4/1", "mail=12/6", "mysql=32/2", "sql2000=16/1", "sql2000_log=8/1"}, DiskPanel.Rows())
+        Assert.Equal(80.5D, CDec(Disk.CalculateDiskspaceUse(DiskPanel.DomainId).Total))
+        Assert.Equal(New String() {"fb=4/1", "mail=12/6", "mysql=32/2", "sql2000=24/1", "sql2000_log=8/1"}, DiskPanel.Rows())
         Assert.True(Disk.ManuallyCalculateDiskspaceUse(DiskPanel.DomainId))
-        Assert.Equal(New String() {"fb=4/1", "helm=9/1", "mail=12/6", "mysql=32/2", "sql2000=16/1", "sql2000_log=8/1"}, DiskPanel.Rows())
-        Assert.Equal(New String() {"81"}, Host.Column("SELECT CAST(CurrentDiskSpaceUsage AS INT) FROM HostDomain WHERE DomainId=@p0", DiskPanel.DomainId))
+        Assert.Equal(New String() {"fb=4/1", "helm=9/1", "mail=12/6", "mysql=32/2", "sql2000=24/1", "sql2000_log=8/1"}, DiskPanel.Rows())
+        Assert.Equal(New String() {"89"}, Host.Column("SELECT CAST(CurrentDiskSpaceUsage AS INT) FROM HostDomain WHERE DomainId=@p0", DiskPanel.DomainId))
         Disk.Close()
 
         DiskPanel.Configure(0)
         Disk = CreateObject("NorleVio.Hex.DiskSpace")
-        Assert.Equal(72D, CDec(Disk.CalculateDiskspaceUse(DiskPanel.DomainId).Total))
-        Assert.Equal(New String() {"fb=4/1", "helm=9/1", "mail=12/6", "mysql=32/2", "sql2000=16/1", "sql2000_log=8/1"}, DiskPanel.Rows())
+        Assert.Equal(80.5D, CDec(Disk.CalculateDiskspaceUse(DiskPanel.DomainId).Total))
+        Assert.Equal(New String() {"fb=4/1", "helm=9/1", "mail=12/6", "mysql=32/2", "sql2000=24/1", "sql2000_log=8/1"}, DiskPanel.Rows())
         Disk.Close()
+
+        ' A SQL Server port corrected through SetDatabaseInfo is used by the same object at once.
+        For Each Port As Integer In New Integer() {1, Host.Port}
+            Disk = CreateObject("NorleVio.Hex.DiskSpace")
+            Disk.ReadServices()
+            Disk.SetDatabaseInfo(CStr(DiskPanel.Services("mssql")), True, False, "127.0.0.1", CStr(Port), "hex", "hexpass")
+            If Port = 1 Then Disk.SaveConfig() Else Assert.Equal(80.5D, CDec(Disk.CalculateDiskspaceUse(DiskPanel.DomainId).Total))
+            Disk.Close()
+        Next
     End Sub
 
     <Fact>
@@ -221,9 +234,24 @@ Public Class DiskSpaceTests
         Log.Load(Path.Combine(Logs, "hd20261215.xml"))
         Dim Names As New Xml.XmlNamespaceManager(Log.NameTable)
         Names.AddNamespace("z", "#RowsetSchema")
-        Assert.Equal("2120", CType(Log.SelectSingleNode("//z:row[@DomainName='DISK.example']", Names), Xml.XmlElement).GetAttribute("UsageKBytes"))
+        Assert.Equal("2128.5", CType(Log.SelectSingleNode("//z:row[@DomainName='DISK.example']", Names), Xml.XmlElement).GetAttribute("UsageKBytes"))
         Assert.Equal("0", CType(Log.SelectSingleNode("//z:row[@DomainName='unlogged.example']", Names), Xml.XmlElement).GetAttribute("UsageKBytes"))
-        Assert.Contains("helm=2120/1", DiskPanel.Rows())
+        Assert.Contains("helm=2128/1", DiskPanel.Rows())
+
+        ' Calls on a thread whose decimal separator is a comma, as a COM+ call's thread can be.
+        Dim Disk As Object = CreateObject("NorleVio.Hex.DiskSpace")
+        Dim Culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Disk.ReadAllDiskUse()
+            Disk.ProcessLogFile(Path.Combine(Logs, "hd20261215.xml"))
+            Assert.True(Disk.ManuallyCalculateDiskspaceUse(DiskPanel.DomainId))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
+        Log.Load(Path.Combine(Logs, "hd20261215.xml"))
+        Assert.Equal("2209", CType(Log.SelectSingleNode("//z:row[@DomainName='DISK.example']", Names), Xml.XmlElement).GetAttribute("UsageKBytes"))
+        Assert.Equal(New String() {"89.5"}, Host.Column("SELECT CurrentDiskSpaceUsage FROM HostDomain WHERE DomainId=@p0", DiskPanel.DomainId))
     End Sub
 
     <Fact>

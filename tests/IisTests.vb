@@ -120,6 +120,18 @@ Public Class IisTests
         Php.DeleteMapping(Found("C:\php5\php-cgi.exe"))
         Php.ListMappingIDs(Id)
         Assert.Equal("0", Php.FindCurrentMapping(Id, 11, Host.WebServer))
+
+        ' A mapping to the default path is listed with the rest, and either one is found.
+        Assert.True(Php.AddMapping("PHP 4", "C:\php4\php.exe", Host.ServerName))
+        Php.UpdateMap(Id, 11, Host.WebServer, Found("DEFAULT"))
+        Php.ListMappingIDs(Id)
+        Dim Titles As New List(Of String)
+        Php.StartMappings()
+        While Php.MoreMappings()
+            Titles.Add(Php.MappingTitle())
+        End While
+        Assert.Contains("PHP 4", Titles)
+        Assert.NotEqual("0", Php.FindCurrentMapping(Id, 11, Host.WebServer))
         Php.Close()
     End Sub
 

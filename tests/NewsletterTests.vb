@@ -86,6 +86,10 @@ Public Class NewsletterTests
         Assert.True(Letters.SendNewsletter("sres", 1, "ADMIN", "Trial", "x", "", True, False))
         Assert.Contains("Subject: Trial", Mail.WaitFor(6)(5))
         Assert.Contains("To: sres@example.com", Mail.Messages(5))
+        ' Two letters that forward to each other are each sent once.
+        Letters.EditNewsletter(Id, "sres", "Letter", True, True, Latest("fres"), False, False)
+        Assert.True(Letters.SendNewsletter("sres", 1, "ADMIN", "Circle", "x", Id, False, False))
+        Assert.Equal(New String() {"fres", "sres"}, Host.Column("SELECT M_AccNum FROM Hex_Messages WHERE M_Subject='Circle' ORDER BY M_AccNum"))
         Letters.Close()
     End Sub
 

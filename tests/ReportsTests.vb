@@ -5,10 +5,10 @@ Public Class ReportsTests
         Host.Licence()
         If Made Then Return
         Made = True
-        ' A reseller with a package of its own and two customers, each with one domain.
+        ' A reseller with two packages of its own and two customers, each with one domain.
         Host.Exec("INSERT INTO PackageType (PackageTypeName) VALUES ('Reseller Plan'); INSERT INTO PackageType (PackageTypeName) VALUES ('Basic')")
         Host.Exec("INSERT INTO Account (AccountNumber, UserLevel, ResellerAccountNumber) VALUES ('repres',1,'ADMIN'),('repc1',2,'repres'),('repc2',2,'repres')")
-        Host.Exec("INSERT INTO Package (AccountNumber, PackageTypeId, FriendlyName) SELECT 'repres', PackageTypeId, 'Reseller' FROM PackageType WHERE PackageTypeName='Reseller Plan'")
+        Host.Exec("INSERT INTO Package (AccountNumber, PackageTypeId, FriendlyName) SELECT 'repres', PackageTypeId, 'Reseller' FROM PackageType WHERE PackageTypeName='Reseller Plan'; INSERT INTO Package (AccountNumber, FriendlyName) VALUES ('repres', 'Second')")
         For Each Item As Object() In New Object()() {New Object() {"repc1", "rep1.example", 3072, "Gold"}, New Object() {"repc2", "rep2.example", 1024, "Silver"}}
             Dim Id As Integer = Host.AddDomain(CStr(Item(1)), CStr(Item(0)))
             Dim Package As Integer = CInt(Host.Scalar("SELECT PackageId FROM HostDomain WHERE DomainId=@p0", Id))

@@ -476,7 +476,8 @@ Imports setacl
             ' ADVANCED mode.
             Dim Sum As Decimal = CalculateDiskspaceUse(DomainId, True).Total
             Dim Command As SqlClient.SqlCommand = Connection.CreateCommand
-            Command.CommandText = "UPDATE HostDomain SET CurrentDiskSpaceUsage=" & Sum & " WHERE DomainId=" & DomainId
+            Command.CommandText = "UPDATE HostDomain SET CurrentDiskSpaceUsage=@Sum WHERE DomainId=" & DomainId
+            Command.Parameters.AddWithValue("@Sum", Sum)
             ' CalculateDiskspaceUse catches its own errors and returns zeros, so False here
             ' comes only from ProcessDomains or this UPDATE.
             Command.ExecuteNonQuery()
@@ -518,9 +519,10 @@ Imports setacl
             Command.Parameters.AddWithValue("@PackageId", PackageId)
 
             lLine = 2
-            ' ADVANCED and STANDARD both clear this domain's rows before rewriting them; in
-            ' NONE mode ReadAllDiskUse empties the whole table instead.
-            If BreakdownType() = dBreakdownType.ADVANCED Then
+            ' ADVANCED and STANDARD both clear this domain's rows before rewriting them, and so
+            ' does a manual run, which writes folder rows in NONE mode too; otherwise in NONE
+            ' mode ReadAllDiskUse empties the whole table instead.
+            If BreakdownType() = dBreakdownType.ADVANCED Or Manual Then
                 Command.CommandText = "DELETE FROM Hex_DiskSpace WHERE D_DomainName=@DomainName AND D_PackageId=@PackageId"
                 Command.ExecuteNonQuery()
             End If
@@ -723,11 +725,12 @@ Imports setacl
                         Command.Parameters.Clear()
                         Command.Parameters.AddWithValue("@PackageId", Packages.Item(DomainName))
                         Command.Parameters.AddWithValue("@DomainName", DomainName)
-                        ' Double plus String is numeric addition under Option Strict Off, so
-                        ' the formatted figure is added, not appended.
-                        Command.CommandText = "INSERT INTO Hex_DiskSpace ( D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size) VALUES (@PackageId,@DomainName,'helm',' ',' '," & CDbl(Decimal.Parse(ChildNode.GetAttribute("UsageKBytes"))) + ((CType(SpaceList.Item(DomainName), Decimal).ToString(System.Globalization.CultureInfo.CreateSpecificCulture("en-GB").NumberFormat))) & ")"
+                        ' The log's figure is read, and the sum written back, in the en-GB form
+                        ' that the ADVANCED branch writes; the sum goes to the row as a number.
+                        Command.Parameters.AddWithValue("@Size", CDbl(Decimal.Parse(ChildNode.GetAttribute("UsageKBytes"), System.Globalization.CultureInfo.CreateSpecificCulture("en-GB").NumberFormat)) + CDbl(SpaceList.Item(DomainName)))
+                        Command.CommandText = "INSERT INTO Hex_DiskSpace ( D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size) VALUES (@PackageId,@DomainName,'helm',' ',' ',@Size)"
                         Command.ExecuteNonQuery()
-                        ChildNode.SetAttribute("UsageKBytes", CDbl(Decimal.Parse(ChildNode.GetAttribute("UsageKBytes"))) + ((CType(SpaceList.Item(DomainName), Decimal).ToString(System.Globalization.CultureInfo.CreateSpecificCulture("en-GB").NumberFormat))))
+                        ChildNode.SetAttribute("UsageKBytes", CDbl(Command.Parameters("@Size").Value).ToString(System.Globalization.CultureInfo.CreateSpecificCulture("en-GB").NumberFormat))
                     End If
                     SpaceList.Remove(DomainName)
                     Packages.Remove(DomainName)

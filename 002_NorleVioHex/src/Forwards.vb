@@ -65,11 +65,11 @@ Imports System.DirectoryServices
                 DomainName = oRs("DomainName").Value
                 oRs.Close()
 
-                ' Path built below: IIS:\\<server>\W3SVC\<site>\Root, the root of the site that
+                ' Path built below: IIS://<server>/W3SVC/<site>/Root, the root of the site that
                 ' GetIISSite finds for this domain.
                 sServer = ServerName(DomainName)
                 IISPATH = GetIISSite(DomainName, sServer)
-                IISPATH = "IIS:\\" & sServer & "\W3SVC\" & IISPATH & "\Root"
+                IISPATH = "IIS://" & sServer & "/W3SVC/" & IISPATH & "/Root"
                 iis = New DirectoryEntry(IISPATH)
                 redirect = iis.Properties("HttpRedirect")
                 ' Emptying HttpRedirect on Root removes the redirect. It is committed before the
@@ -140,7 +140,7 @@ Imports System.DirectoryServices
 
                 sServer = ServerName(DomainName)
                 IISPATH = GetIISSite(DomainName, sServer)
-                IISPATH = "IIS:\\" & sServer & "\W3SVC\" & IISPATH & "\Root"
+                IISPATH = "IIS://" & sServer & "/W3SVC/" & IISPATH & "/Root"
                 iis = New DirectoryEntry(IISPATH)
                 redirect = iis.Properties("HttpRedirect")
                 ' Same value format as the Ver329 branch: the URL, then ", EXACT_DESTINATION"

@@ -160,13 +160,13 @@ Public MustInherit Class HexObj
         Dim tmp As DirectoryEntry
         Dim IISPath As String
 
-        IISPath = "IIS:\\" & ServerName & "\W3SVC"
+        IISPath = "IIS://" & ServerName & "/W3SVC"
         Site = New DirectoryEntry(IISPath)
 
         For Each tmp In Site.Children
             If tmp.SchemaClassName = "IIsWebServer" Then
 
-                Dim i As New DirectoryEntry(IISPath & "\" & tmp.Name)
+                Dim i As New DirectoryEntry(IISPath & "/" & tmp.Name)
                 If CType(i.Properties("ServerComment")(0), String).ToLower = DomainName.ToLower Then
                     Return tmp.Name
                 End If

@@ -135,7 +135,7 @@ Public Class Main
         Select Case iUserAccessLevel
             Case UserLevel.ACL_ADMIN
                 AboveUser = "SYSTEM"
-                iUsername = "ADMIN"
+                Username = "ADMIN"
             Case UserLevel.ACL_RESELLER
                 AboveUser = "ADMIN"
             Case UserLevel.ACL_USER

@@ -69,13 +69,16 @@ Public Class Misc
                 Exit Sub
             End If
 
-            Dim MetaPath As String = "IIS:\\" & ServerName & "\W3SVC\" & SiteId & "\Root"
+            Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & SiteId & "/Root"
 
             Dim SiteEntry As New DirectoryEntry(MetaPath)
             Dim objLoadBal As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
             If objLoadBal.Count = 0 Then objLoadBal.Add(GetDefaultDefaultDocuments(DomainName, ServerName))
 
             Dim Docs As String = objLoadBal(0)
+            Docs = Docs.Replace("hex_nothing" & ",", "")
+            Docs = Docs.Replace("," & "hex_nothing", "")
+            Docs = Docs.Replace("hex_nothing", "")
 
             Dim cdocs() As String = Split(Docs, ",")
             Dim adocs(cdocs.GetUpperBound(0) + 1) As String
@@ -141,7 +144,7 @@ Public Class Misc
                 Exit Sub
             End If
 
-            Dim MetaPath As String = "IIS:\\" & ServerName & "\W3SVC\" & SiteId & "\Root"
+            Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & SiteId & "/Root"
 
             Dim SiteEntry As New DirectoryEntry(MetaPath)
             Dim objLoadBal As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
@@ -218,7 +221,7 @@ Public Class Misc
                 Exit Sub
             End If
 
-            Dim MetaPath As String = "IIS:\\" & ServerName & "\W3SVC\" & SiteId & "\Root"
+            Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & SiteId & "/Root"
 
             Dim SiteEntry As New DirectoryEntry(MetaPath)
             Dim objLoadBal As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
@@ -276,7 +279,7 @@ Public Class Misc
                 Exit Sub
             End If
 
-            Dim MetaPath As String = "IIS:\\" & ServerName & "\W3SVC\" & SiteID & "\Root"
+            Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & SiteID & "/Root"
 
             Dim SiteEntry As New DirectoryEntry(MetaPath)
             SiteEntry.Properties("DefaultDoc").Clear()
@@ -293,7 +296,7 @@ Public Class Misc
 
             If Not ModuleAvailable("defaultdocs") Then Throw New Exception("Module Unavailable")
 
-            Dim MetaPath As String = "IIS:\\" & ServerName & "\W3SVC"
+            Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC"
             Dim SiteEntry As New DirectoryEntry(MetaPath)
             Dim objLoadBal As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
             Return objLoadBal(0)
@@ -320,7 +323,7 @@ Public Class Misc
                 Return Get329Docs(DomainId).Replace(vbCrLf, ",")
             End If
 
-            Dim MetaPath As String = "IIS:\\" & ServerName & "\W3SVC\" & SiteID & "\Root"
+            Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & SiteID & "/Root"
 
             Dim SiteEntry As New DirectoryEntry(MetaPath)
             Dim objLoadBal As PropertyValueCollection
@@ -399,7 +402,7 @@ Public Class Misc
             Dim Addon As String = DomainName + "." + Username
 
             Dim ServerName As String = MyBase.ServerName(DomainName)
-            Dim MetaPath As String = "IIS:\\" & ServerName & "\W3SVC\" & MyBase.GetIISSite(DomainName, ServerName)
+            Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & MyBase.GetIISSite(DomainName, ServerName)
 
             Dim SiteEntry As New DirectoryEntry(MetaPath)
 
@@ -473,7 +476,7 @@ Public Class Misc
                 .Close()
             End With
             Dim ServerName As String = MyBase.ServerName(DomainName)
-            Dim MetaPath As String = "IIS:\\" & ServerName & "\W3SVC\" & MyBase.GetIISSite(DomainName, ServerName)
+            Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & MyBase.GetIISSite(DomainName, ServerName)
             Dim SiteEntry As New DirectoryEntry(MetaPath)
 
             IPObj = CreateObject("HELM.CIPAddress")
@@ -481,7 +484,7 @@ Public Class Misc
             Dim IPMask As String = IPObj.SearchEx(WebObj.GetWebSiteIPEx(DomainId))!IPMask.Value
             Dim BindingsColl As PropertyValueCollection = SiteEntry.Properties("ServerBindings")
             Dim Binding As String
-            Dim RemovedBind As Boolean = True
+            Dim RemovedBind As Boolean = False
             For Each Binding In BindingsColl
                 If Binding.ToLower.Trim = IPMask + ":80:" + td.ToLower Then
                     BindingsColl.Remove(Binding)

@@ -388,10 +388,12 @@ Public Class Newsletter
                         Throw New Exception("Trying to access another users newsletter(s) or wrong format!")
                     End If
 
-                    ' Run subs for newsletters that are being subbed to
-                    aCmd.CommandText = "SELECT * FROM Hex_Newsletters WHERE N_HTML=" & OneOrZero(HTML) & " AND N_Forward IN " & IdText
+                    ' Run subs for newsletters that are being subbed to. A forwarded send (isSub)
+                    ' forwards no further and a letter is not forwarded to itself, so letters that
+                    ' forward to each other are each sent once.
+                    aCmd.CommandText = "SELECT * FROM Hex_Newsletters WHERE N_HTML=" & OneOrZero(HTML) & " AND N_Forward IN " & IdText & " AND N_ID NOT IN " & IdText
                     rs = aCmd.ExecuteReader
-                    While rs.Read
+                    While Not isSub AndAlso rs.Read
                         subAccNum = rs("N_AccNum")
                         SendNewsletter(subAccNum, 1, Username, Subject, Body, rs("N_ID"), False, HTML, True)
                     End While

@@ -142,20 +142,20 @@ Imports System.DirectoryServices
         MappingsS = New ListDictionary
         MappingList = New ArrayList
         Dim cmd As SqlCommand = Connection.CreateCommand
-        ' Rows for server 'all' are never loaded. ListDictionary.Add throws on a repeated key, so
-        ' two rows with the same server and path stop the load partway.
+        ' Rows for server 'all' are never loaded. Of two rows with the same server and path, for
+        ' example a DEFAULT row and an explicit row with the default path, the later one is found.
         cmd.CommandText = "SELECT * FROM Hex_PHP WHERE P_Server<>'all'"
         Dim r As SqlDataReader = cmd.ExecuteReader
         While r.Read
             If CStr(r("P_Map")) = "DEFAULT" Then
                 ' Only the server is upper-cased: server web1 with path C:\php5\php.exe gives key
                 ' "WEB1__C:\php5\php.exe", and lookups must match the path's case.
-                Mappings.Add(CStr(r("P_Server")).ToUpper & "__" & PHPPath, Int32.Parse(CStr(r("P_ID"))))
+                Mappings(CStr(r("P_Server")).ToUpper & "__" & PHPPath) = Int32.Parse(CStr(r("P_ID")))
                 MappingsR.Add(Int32.Parse(CStr(r("P_ID"))), PHPPath)
                 MappingsS.Add(Int32.Parse(CStr(r("P_ID"))), CStr(r("P_Server")).ToUpper)
 
             Else
-                Mappings.Add(CStr(r("P_Server")).ToUpper & "__" & CStr(r("P_Map")), Int32.Parse(CStr(r("P_ID"))))
+                Mappings(CStr(r("P_Server")).ToUpper & "__" & CStr(r("P_Map"))) = Int32.Parse(CStr(r("P_ID")))
                 MappingsR.Add(Int32.Parse(CStr(r("P_ID"))), CStr(r("P_Map")))
                 MappingsS.Add(Int32.Parse(CStr(r("P_ID"))), CStr(r("P_Server")).ToUpper)
 
@@ -176,7 +176,7 @@ Imports System.DirectoryServices
             Dim oSite As Object = CreateObject("HELM.CWebSite")
             Dim siteName As String = oSite.GetWebServerNameEx(DomainId)
 
-            Dim ADSIEntry As String = "IIS:\\" & ServerName & "\W3SVC\" & CStr(SiteID) & "\Root"
+            Dim ADSIEntry As String = "IIS://" & ServerName & "/W3SVC/" & CStr(SiteID) & "/Root"
             'ADSI requires that domain objects be in the form:
             'IIS://ServerName/W3SVC/1/root
             'Our servers just use /1
@@ -215,7 +215,7 @@ Imports System.DirectoryServices
                 oWebSite.SetSiteSettingsEx(DomainId, 3, True)
                 ' Need to rebuild the scriptmap, ugh
 
-                Dim ADSIEntry As String = "IIS:\\" & servername & "\W3SVC\" & CStr(SiteID) & "\Root"
+                Dim ADSIEntry As String = "IIS://" & servername & "/W3SVC/" & CStr(SiteID) & "/Root"
                 Dim obEntry As New System.DirectoryServices.DirectoryEntry(ADSIEntry)
                 Dim k As PropertyValueCollection = obEntry.Properties("scriptMaps")
                 Dim id As Integer = 0

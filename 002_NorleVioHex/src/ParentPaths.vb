@@ -37,8 +37,8 @@ Imports System.Reflection
             Return GetDataListValue(oWebsite.GetSiteConfigurationEx(Int32.Parse(HelmDomainId), "PARENTPATHS"), "ParentPathsEnabled", "False") = "True"
         End If
 
-        ' DomainId is the IIS site number, so server WEB1 and site 1 give IIS:\\WEB1\W3SVC\1\Root.
-        Dim ADSIEntry As String = "IIS:\\" & ServerName & "\W3SVC\" & DomainId & "\Root"
+        ' DomainId is the IIS site number, so server WEB1 and site 1 give IIS://WEB1/W3SVC/1/Root.
+        Dim ADSIEntry As String = "IIS://" & ServerName & "/W3SVC/" & DomainId & "/Root"
         'ADSI requires that domain objects be in the form:
         'IIS://ServerName/W3SVC/1/root
         'Our servers just use /1
@@ -57,7 +57,7 @@ Imports System.Reflection
         Try
 
 
-            Dim ADSIEntry As String = "IIS:\\" & ServerName & "\W3SVC\" & DomainId & "\Root"
+            Dim ADSIEntry As String = "IIS://" & ServerName & "/W3SVC/" & DomainId & "/Root"
             'ADSI requires that domain objects be in the form:
             'IIS://ServerName/W3SVC/1/root
             'Our servers just use /1
@@ -82,7 +82,7 @@ Imports System.Reflection
             Return True
         End If
         Try
-            Dim ADSIEntry As String = "IIS:\\" & ServerName & "\W3SVC\" & DomainId & "\Root"
+            Dim ADSIEntry As String = "IIS://" & ServerName & "/W3SVC/" & DomainId & "/Root"
             'ADSI requires that domain objects be in the form:
             'IIS://ServerName/W3SVC/1/root
             'Our servers just use /1

@@ -344,10 +344,10 @@ Imports System.Data.SqlClient
                             "FROM (Hex_Diskspace INNER JOIN Package " & _
                             "ON Hex_DiskSpace.D_PackageId = Package.PackageId) " & _
                             "INNER JOIN Account AS A1 ON A1.AccountNumber = Package.AccountNumber " & _
-                            "INNER JOIN Package AS P2 ON A1.ResellerAccountNumber = P2.AccountNumber " & _
+                            "INNER JOIN (SELECT DISTINCT AccountNumber FROM Package) AS P2 ON A1.ResellerAccountNumber = P2.AccountNumber " & _
                             "INNER JOIN HostDomain ON HostDomain.DomainName = Hex_Diskspace.D_DomainName " & _
                             "WHERE D_ItemType IN (" & ReportItems & ") " & _
-                            "GROUP BY D_DomainName, HostDomain.DomainId, A1.AccountNumber, A1.ResellerAccountNumber " & _
+                            "GROUP BY D_DomainName, HostDomain.DomainId, Package.FriendlyName, A1.AccountNumber, A1.ResellerAccountNumber " & _
                             "ORDER BY "
             ElseIf Reseller Then
                 oCommand.CommandText = "SELECT SUM(D_Size) / 1024 AS DiskSpace, " & _
@@ -358,11 +358,11 @@ Imports System.Data.SqlClient
                             "FROM (Hex_Diskspace INNER JOIN Package " & _
                             "ON Hex_DiskSpace.D_PackageId = Package.PackageId) " & _
                             "INNER JOIN Account AS A1 ON A1.AccountNumber = Package.AccountNumber " & _
-                            "INNER JOIN Package AS P2 ON A1.ResellerAccountNumber = P2.AccountNumber " & _
+                            "INNER JOIN (SELECT DISTINCT AccountNumber FROM Package) AS P2 ON A1.ResellerAccountNumber = P2.AccountNumber " & _
                             "INNER JOIN HostDomain ON HostDomain.DomainName = Hex_Diskspace.D_DomainName " & _
                             "WHERE D_ItemType IN (" & ReportItems & ") " & _
                             "AND A1.ResellerAccountNumber=@Username" & _
-                            " GROUP BY D_DomainName, HostDomain.DomainId, A1.AccountNumber, A1.ResellerAccountNumber " & _
+                            " GROUP BY D_DomainName, HostDomain.DomainId, Package.FriendlyName, A1.AccountNumber, A1.ResellerAccountNumber " & _
                             "ORDER BY "
                 oCommand.Parameters.AddWithValue("@Username", If(Username, ""))
             Else
@@ -375,7 +375,7 @@ Imports System.Data.SqlClient
                             "FROM (Hex_Diskspace INNER JOIN Package " & _
                             "ON Hex_DiskSpace.D_PackageId = Package.PackageId) " & _
                             "INNER JOIN Account AS A1 ON A1.AccountNumber = Package.AccountNumber " & _
-                            "INNER JOIN Package AS P2 ON A1.ResellerAccountNumber = P2.AccountNumber " & _
+                            "INNER JOIN (SELECT DISTINCT AccountNumber FROM Package) AS P2 ON A1.ResellerAccountNumber = P2.AccountNumber " & _
                             "INNER JOIN HostDomain ON HostDomain.DomainName = Hex_Diskspace.D_DomainName " & _
                             "WHERE D_ItemType IN (" & ReportItems & ") " & _
                             "AND A1.AccountNumber=@Username" & _

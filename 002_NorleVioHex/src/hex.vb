@@ -82,6 +82,7 @@ Public Class HexConfig
         Cns = New SqlClient.SqlConnection(ConnectionString)
         Cns.Open()
         If Not Cns.State = 1 Then Throw New Exception("Failed to Open Helm Database")
+        Cns.Close()
 
         Call Licence()
         HelmSecurity = CreateObject("HELM.CSecurity")

@@ -1,10 +1,11 @@
 ' Stand-in for IIS's metabase as seen through System.DirectoryServices (IIS and ADSI are not
 ' on this machine). Only the members that hex.dll calls. The metabase is an XML file named by
 ' the environment setting IIS_METABASE (else metabase.xml beside this library): nested <key
-' name="" class=""> elements for the path after "IIS:\\", each holding <property name="">
+' name="" class=""> elements for the path after "IIS://", each holding <property name="">
 ' elements with one <value> per value. Property names match without regard to case, as IIS's do.
 ' A key shows, for an inheritable property that it does not set, the nearest parent's values;
-' an entry for a key that does not exist fails, as IIS's do, when it is read or committed.
+' an entry for a key that does not exist, or for a path not in ADSI's IIS://server/... form,
+' fails, as IIS's do, when it is read or committed.
 Imports System.Xml
 
 Namespace System.DirectoryServices
@@ -17,7 +18,8 @@ Namespace System.DirectoryServices
         Private Shared ReadOnly Inheritable As String() = {"DefaultDoc", "AspEnableParentPaths", "ScriptMaps", "HttpRedirect"}
 
         Public Sub New(ByVal Path As String)
-            _Path = Path.Substring(Path.IndexOf(":"c) + 1).Split(New Char() {"\"c, "/"c}, StringSplitOptions.RemoveEmptyEntries)
+            If Not Path.StartsWith("IIS://", StringComparison.OrdinalIgnoreCase) Then Return
+            _Path = Path.Substring(6).Split(New Char() {"/"c}, StringSplitOptions.RemoveEmptyEntries)
             _Node = FindKey(Load())
             Dim Key As XmlElement = _Node
             Do While Key IsNot Nothing AndAlso Key.Name = "key"
@@ -32,8 +34,9 @@ Namespace System.DirectoryServices
             Loop
         End Sub
 
-        ''' <summary>What IIS throws for a key that does not exist.</summary>
-        Private Shared Function NotFound() As Runtime.InteropServices.COMException
+        ''' <summary>What ADSI throws for a path it cannot parse, and IIS for a key that does not exist.</summary>
+        Private Function NotFound() As Runtime.InteropServices.COMException
+            If _Path Is Nothing Then Return New Runtime.InteropServices.COMException("Unknown error (0x80005000)", &H80005000)
             Return New Runtime.InteropServices.COMException("The system cannot find the path specified.", &H80070003)
         End Function
 
@@ -87,9 +90,10 @@ Namespace System.DirectoryServices
         Public ReadOnly Property Children() As IEnumerable
             Get
                 Dim List As New ArrayList
+                If _Path Is Nothing Then Throw NotFound()
                 If _Node IsNot Nothing Then
                     For Each Key As XmlElement In _Node.SelectNodes("key")
-                        List.Add(New DirectoryEntry("IIS:\\" & String.Join("\", _Path) & "\" & Key.GetAttribute("name")))
+                        List.Add(New DirectoryEntry("IIS://" & String.Join("/", _Path) & "/" & Key.GetAttribute("name")))
                     Next
                 End If
                 Return List

@@ -40,8 +40,9 @@ Class Firebird
                     DBFileSize = 0
                     strDBName = EnsureSlash(DataLoc.FullName) & myRecordSet("DBName").Value & ".fdb"
                     myFileInfo = New FileInfo(strDBName)
-                    ' This keeps fractional kilobytes, e.g. 1,536 bytes gives 1.5.
-                    DBFileSize = myFileInfo.Length / 1024
+                    ' This keeps fractional kilobytes, e.g. 1,536 bytes gives 1.5. A file that is
+                    ' not there counts 0.
+                    If myFileInfo.Exists Then DBFileSize = myFileInfo.Length / 1024
                     DBTotalUse += DBFileSize
                     ' D_Count takes this running number. The third matching database's row carries
                     ' 3, and the total row carries the number matched.

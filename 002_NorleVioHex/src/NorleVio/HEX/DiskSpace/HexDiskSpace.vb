@@ -94,10 +94,10 @@ Namespace NorleVio.HEX.DiskSpace
             Next
             FFiles = Folder.GetFiles
             For Each FileFile In FFiles
-                ' Only .EML and .GRP files are counted. Each file's size is divided into KB as a
-                ' Double and rounded to an Integer as it is added. For example, 1536 bytes adds 2
-                ' and 2560 bytes also adds 2.
-                If FileFile.Extension.ToUpper = ".EML" Then Size.X += FileFile.Length / 1024
+                ' Only .EML and .GRP files are counted, and only .EML message files add to the
+                ' count. Each file's size is divided into KB as a Double and rounded to an Integer
+                ' as it is added. For example, 1536 bytes adds 2 and 2560 bytes also adds 2.
+                If FileFile.Extension.ToUpper = ".EML" Then Size.X += FileFile.Length / 1024 : Size.Y += 1
                 If FileFile.Extension.ToUpper = ".GRP" Then Size.X += FileFile.Length / 1024
             Next
             Return Size
@@ -229,10 +229,10 @@ Namespace NorleVio.HEX.DiskSpace
                             Dim LDFSize As Double = 0
                             DBCount += 1
                             If Breakdown > 0 Then
-                                ' Log size is taken from files whose name contains ".ldf". With
-                                ' Breakdown 0 this query is skipped, LDFSize stays 0, and the
-                                ' whole file size is counted as data.
-                                Cmd.CommandText = "SELECT (SUM(Size)*8) from [" & Replace(Databases("DBName").Value & "", "]", "]]") & "].dbo.sysfiles WHERE filename LIKE '%.ldf%'"
+                                ' Log size is taken from files whose name contains ".ldf", 0 when
+                                ' none does. With Breakdown 0 this query is skipped, LDFSize stays
+                                ' 0, and the whole file size is counted as data.
+                                Cmd.CommandText = "SELECT COALESCE(SUM(Size)*8, 0) from [" & Replace(Databases("DBName").Value & "", "]", "]]") & "].dbo.sysfiles WHERE filename LIKE '%.ldf%'"
                                 LDFSize = Cmd.ExecuteScalar
                             End If
                             If Breakdown = 2 Then
@@ -359,6 +359,8 @@ Namespace NorleVio.HEX.DiskSpace
             Me._ServerPort = ServerPort
             Me._AuthName = AuthName
             Me._AuthPassword = AuthPassword
+            ' GetUse connects with the new settings, as the constructor would build them.
+            Me.SQLConn = New Data.SqlClient.SqlConnection("Data Source=tcp:" & Me._ServerHost & If(Me._InstanceName.Length > 0, "\" & Me._InstanceName, "," & Me._ServerPort) & ";User ID=" & Me._AuthName & ";Password=" & Me._AuthPassword)
         End Sub
     End Class
 End Namespace

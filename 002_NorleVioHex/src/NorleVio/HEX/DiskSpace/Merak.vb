@@ -52,6 +52,7 @@ Namespace NorleVio.HEX.DiskSpace
                 For i As Integer = 1 To oMailAccount.RecordCount
 
                     Dim AccountSpace As New Point()
+                    Dim AccountHasDir As Boolean = False
 
                     ' Every root is searched, so an account with folders under several roots has
                     ' all of them added together.
@@ -77,10 +78,11 @@ Namespace NorleVio.HEX.DiskSpace
                                 AccountSpace.Y += s.Y
 
                                 InsertIt = True
+                                AccountHasDir = True
                             End If
                         End If
                     Next
-                    If BreakdownType = 2 And InsertIt Then
+                    If BreakdownType = 2 And AccountHasDir Then
                         InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (" & _
                                                     "@PackageId, @DomainName, 'mail', @ItemId, @ItemTitle, @Size, @Count, 1)"
                         ' The caller reuses this command for every row, so the old parameters must

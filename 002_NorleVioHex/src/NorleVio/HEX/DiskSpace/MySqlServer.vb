@@ -63,14 +63,18 @@ Namespace NorleVio.HEX.DiskSpace
                             Dim oReader As OdbcDataReader = Cmd.ExecuteReader
                             Dim DatabaseSpace As Double = 0
 
-                            While oReader.Read
-                                ' The lengths are in bytes; a table with 16384 data bytes and 8192
-                                ' index bytes adds 24.
-                                DatabaseSpace += ((oReader.Item("Data_Length") + oReader.Item("Index_Length")) / 1024)
-                            End While
-                            ' The reader must be closed before Cmd runs again for the next
-                            ' database.
-                            oReader.Close()
+                            Try
+                                While oReader.Read
+                                    ' The lengths are in bytes; a table with 16384 data bytes and
+                                    ' 8192 index bytes adds 24. A view has no lengths and adds
+                                    ' nothing.
+                                    If Not IsDBNull(oReader.Item("Data_Length")) Then DatabaseSpace += ((oReader.Item("Data_Length") + oReader.Item("Index_Length")) / 1024)
+                                End While
+                            Finally
+                                ' The reader must be closed before Cmd runs again, for the next
+                                ' database or the next call.
+                                oReader.Close()
+                            End Try
 
                             DomainDatabaseSpace += DatabaseSpace
                             ' iCount counts only the databases that were measured.
