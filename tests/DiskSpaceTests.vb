@@ -212,13 +212,16 @@ Public Class DiskSpaceTests
         Disk.Close()
 
         ' A SQL Server port corrected through SetDatabaseInfo is used by the same object at once.
-        For Each Port As Integer In New Integer() {1, Host.Port}
-            Disk = CreateObject("NorleVio.Hex.DiskSpace")
-            Disk.ReadServices()
-            Disk.SetDatabaseInfo(CStr(DiskPanel.Services("mssql")), True, False, "127.0.0.1", CStr(Port), "hex", "hexpass")
-            If Port = 1 Then Disk.SaveConfig() Else Assert.Equal(80.5D, CDec(Disk.CalculateDiskspaceUse(DiskPanel.DomainId).Total))
-            Disk.Close()
-        Next
+        Disk = CreateObject("NorleVio.Hex.DiskSpace")
+        Disk.ReadServices()
+        Disk.SetDatabaseInfo(CStr(DiskPanel.Services("mssql")), True, False, "127.0.0.1", "1", "hex", "hexpass")
+        Disk.SaveConfig()
+        Disk.Close()
+        Disk = CreateObject("NorleVio.Hex.DiskSpace")
+        Disk.ReadServices()
+        Disk.SetDatabaseInfo(CStr(DiskPanel.Services("mssql")), True, False, "127.0.0.1", CStr(Host.Port), "hex", "hexpass")
+        Assert.Equal(80.5D, CDec(Disk.CalculateDiskspaceUse(DiskPanel.DomainId).Total))
+        Disk.Close()
     End Sub
 
     <Fact>

@@ -727,10 +727,11 @@ Imports setacl
                         Command.Parameters.AddWithValue("@DomainName", DomainName)
                         ' The log's figure is read, and the sum written back, in the en-GB form
                         ' that the ADVANCED branch writes; the sum goes to the row as a number.
-                        Command.Parameters.AddWithValue("@Size", CDbl(Decimal.Parse(ChildNode.GetAttribute("UsageKBytes"), System.Globalization.CultureInfo.CreateSpecificCulture("en-GB").NumberFormat)) + CDbl(SpaceList.Item(DomainName)))
+                        Dim Size As Double = CDbl(Decimal.Parse(ChildNode.GetAttribute("UsageKBytes"), System.Globalization.CultureInfo.CreateSpecificCulture("en-GB").NumberFormat)) + CDbl(SpaceList.Item(DomainName))
+                        Command.Parameters.AddWithValue("@Size", Size)
                         Command.CommandText = "INSERT INTO Hex_DiskSpace ( D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size) VALUES (@PackageId,@DomainName,'helm',' ',' ',@Size)"
                         Command.ExecuteNonQuery()
-                        ChildNode.SetAttribute("UsageKBytes", CDbl(Command.Parameters("@Size").Value).ToString(System.Globalization.CultureInfo.CreateSpecificCulture("en-GB").NumberFormat))
+                        ChildNode.SetAttribute("UsageKBytes", Size.ToString(System.Globalization.CultureInfo.CreateSpecificCulture("en-GB").NumberFormat))
                     End If
                     SpaceList.Remove(DomainName)
                     Packages.Remove(DomainName)
