@@ -20,15 +20,15 @@ Class RunUpdate
             Dim regKeyIn As RegistryKey
 
             'create helm extension sub key
-            Dim helm As RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
+            Dim software As RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
 
             ' CreateSubKey opens the key if it already exists. The SOFTWARE key is opened for
             ' writing because these keys may have to be created.
-            regKey = helm.CreateSubKey("PW New Media")
+            regKey = software.CreateSubKey("PW New Media")
             regKeyIn = regKey.CreateSubKey("Helm Extensions")
 
             CurrentVersion = CStr(regKeyIn.GetValue("Version"))
-            regKeyIn.Close() : regKey.Close() : helm.Close()
+            regKeyIn.Close() : regKey.Close() : software.Close()
 
             Output("Updating from " & CurrentVersion)
 
@@ -42,7 +42,7 @@ Class RunUpdate
             RegisterDLL()
 
             'intergrate with helm
-            intergrate()
+            Intergrate()
 
             'run update code for database
             Database()
@@ -111,8 +111,8 @@ Class RunUpdate
 
 
         'base key
-        Dim helm As RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
-        regKey = helm.CreateSubKey("PW New Media")
+        Dim software As RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
+        regKey = software.CreateSubKey("PW New Media")
 
         'create helm extension sub key
         regKeyIn = regKey.CreateSubKey("Helm Extensions")
@@ -125,8 +125,8 @@ Class RunUpdate
         regKeyIn3 = regKeyIn2.CreateSubKey("Products")
         Output("    ... HKEY_LOCAL_MACHINE\SOFTWARE\PW New Media\HelmTools\Products\Hex")
         ' The install path is recorded as the "Hex" value under HelmTools\Products.
-        regKeyIn3.SetValue("Hex", (Installdata.getdata("path")))
-        regKeyIn3.Close() : regKeyIn2.Close() : regKeyIn.Close() : regKey.Close() : helm.Close()
+        regKeyIn3.SetValue("Hex", Installdata.getdata("path"))
+        regKeyIn3.Close() : regKeyIn2.Close() : regKeyIn.Close() : regKey.Close() : software.Close()
 
     End Sub
 
@@ -359,7 +359,7 @@ Class RunUpdate
         objAssembly = System.Reflection.Assembly _
             .LoadFile(Installdata.getdata("path") & "hex.dll")
 
-        Dim ass As New System.EnterpriseServices.RegistrationHelper()
+        Dim helper As New System.EnterpriseServices.RegistrationHelper()
 
         Dim objreg As System.Runtime.InteropServices.RegistrationServices
         objreg = New System.Runtime.InteropServices.RegistrationServices
@@ -370,7 +370,7 @@ Class RunUpdate
         ' FindOrCreateTargetApplication installs the components into the "Helm Extensions"
         ' application added above, not into a new one. Roles can be attached to components only
         ' after this call has created them.
-        ass.InstallAssembly(Installdata.getdata("path") & "hex.dll", "Helm Extensions", Installdata.getdata("path") & "hex.tlb", System.EnterpriseServices.InstallationFlags.FindOrCreateTargetApplication)
+        helper.InstallAssembly(Installdata.getdata("path") & "hex.dll", "Helm Extensions", Installdata.getdata("path") & "hex.tlb", System.EnterpriseServices.InstallationFlags.FindOrCreateTargetApplication)
 
         'add roles to components 
         Output("  ... Adding Roles to Components")
@@ -635,7 +635,6 @@ Class RunUpdate
         Dim name_len As Integer
 
         Dim peUse As Short
-        Dim ret As Integer
 
         ' The ANSI call writes into these strings in place, so they are filled to 255 characters
         ' to match the lengths passed in.
@@ -644,7 +643,7 @@ Class RunUpdate
         name_len = 255
         dom_len = 255
 
-        ret = LookupAccountSid(Nothing, lSid, Name, name_len, _
+        LookupAccountSid(Nothing, lSid, Name, name_len, _
            domName, dom_len, peUse)
 
         ' name_len comes back as the length of the name, without the terminator and padding.
@@ -655,7 +654,6 @@ Class RunUpdate
     Public Shared Function GetAdminGroupName() As String
 
         Dim lSid As Integer
-        Dim ret As Integer
         Dim NTAuthority As SID_IDENTIFIER_AUTHORITY
         Dim Name As String
 
@@ -664,7 +662,7 @@ Class RunUpdate
         NTAuthority.Initialize()
         NTAuthority.Value(5) = SECURITY_NT_AUTHORITY
 
-        ret = AllocateAndInitializeSid(NTAuthority, 2, _
+        AllocateAndInitializeSid(NTAuthority, 2, _
            SECURITY_BUILTIN_DOMAIN_RID, _
            DOMAIN_ALIAS_RID_ADMINS, _
            0, 0, 0, 0, 0, 0, lSid)
