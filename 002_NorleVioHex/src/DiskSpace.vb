@@ -3,7 +3,6 @@ Option Explicit On
 Imports System.Xml
 Imports NorleVio.Hex.NorleVio.HEX.DiskSpace
 Imports System.IO
-Imports setacl
 <ComClass("D35E3D1F-D55F-4817-BDAC-07116A8175C7")> Public Class DiskSpace
     Inherits HexObj
 

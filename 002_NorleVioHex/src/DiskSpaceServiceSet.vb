@@ -1,4 +1,3 @@
-Imports NorleVio.HexUtils
 Imports System.Data.SqlClient
 Imports System.Collections.Specialized
 Imports NorleVio.Hex.NorleVio.HEX.DiskSpace

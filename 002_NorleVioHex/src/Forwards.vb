@@ -3,7 +3,6 @@ Option Explicit On
 
 Imports System.EnterpriseServices
 Imports System.Runtime.InteropServices
-Imports NorleVio.SecurityTools
 Imports System.DirectoryServices
 
 <ComClass("FD6A973D-3FE4-449b-9C68-5C644C5DB6B0")> Public Class Forwards

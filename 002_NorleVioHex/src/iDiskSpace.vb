@@ -1,5 +1,3 @@
-Imports NorleVio.HexUtils
-Imports NorleVio.Hexsystem
 Namespace NorleVio.HEX.DiskSpace
 
 ''' <summary>
