@@ -156,19 +156,19 @@ Public MustInherit Class HexObj
     ''' when no site matches.
     ''' </summary>
     Protected Function GetIISSite(ByVal DomainName As String, ByVal ServerName As String) As String
-        Dim Site As DirectoryEntry
-        Dim tmp As DirectoryEntry
+        Dim WebService As DirectoryEntry
+        Dim Child As DirectoryEntry
         Dim IISPath As String
 
         IISPath = "IIS://" & ServerName & "/W3SVC"
-        Site = New DirectoryEntry(IISPath)
+        WebService = New DirectoryEntry(IISPath)
 
-        For Each tmp In Site.Children
-            If tmp.SchemaClassName = "IIsWebServer" Then
+        For Each Child In WebService.Children
+            If Child.SchemaClassName = "IIsWebServer" Then
 
-                Dim i As New DirectoryEntry(IISPath & "/" & tmp.Name)
-                If CType(i.Properties("ServerComment")(0), String).ToLower = DomainName.ToLower Then
-                    Return tmp.Name
+                Dim SiteEntry As New DirectoryEntry(IISPath & "/" & Child.Name)
+                If CType(SiteEntry.Properties("ServerComment")(0), String).ToLower = DomainName.ToLower Then
+                    Return Child.Name
                 End If
             End If
         Next
@@ -225,29 +225,29 @@ Public MustInherit Class HexObj
     ''' before any insert.
     ''' </summary>
     Protected Sub ProcessDomains()
-        Dim a As SqlCommand
-        Dim b As SqlCommand
-        Dim add As ArrayList
+        Dim FindCommand As SqlCommand
+        Dim InsertCommand As SqlCommand
+        Dim ToAdd As ArrayList
         Dim dr As IDataReader
         Dim row As Object()
 
-        a = Connection.CreateCommand
-        b = Connection.CreateCommand
+        FindCommand = Connection.CreateCommand
+        InsertCommand = Connection.CreateCommand
 
-        a.CommandText = "SELECT * FROM HostDomain WHERE NOT EXISTS (SELECT * FROM Hex_Domains WHERE D_DomainName=DomainName)"
-        dr = a.ExecuteReader
-        add = New ArrayList
+        FindCommand.CommandText = "SELECT * FROM HostDomain WHERE NOT EXISTS (SELECT * FROM Hex_Domains WHERE D_DomainName=DomainName)"
+        dr = FindCommand.ExecuteReader
+        ToAdd = New ArrayList
         Do Until dr.Read = False
-            add.Add(New Object() {dr("PackageId"), dr("DomainName")})
+            ToAdd.Add(New Object() {dr("PackageId"), dr("DomainName")})
         Loop
         dr.Close()
 
-        For Each row In add
-            b.CommandText = "INSERT INTO Hex_Domains (D_PackageId, D_DomainName, D_DiskSpaceToAdd, D_DiskSpaceProcessed) VALUES (@PackageId,@DomainName,0,'2004-01-01 01:01:01')"
-            b.Parameters.Clear()
-            b.Parameters.AddWithValue("@PackageId", row(0))
-            b.Parameters.AddWithValue("@DomainName", row(1))
-            b.ExecuteNonQuery()
+        For Each row In ToAdd
+            InsertCommand.CommandText = "INSERT INTO Hex_Domains (D_PackageId, D_DomainName, D_DiskSpaceToAdd, D_DiskSpaceProcessed) VALUES (@PackageId,@DomainName,0,'2004-01-01 01:01:01')"
+            InsertCommand.Parameters.Clear()
+            InsertCommand.Parameters.AddWithValue("@PackageId", row(0))
+            InsertCommand.Parameters.AddWithValue("@DomainName", row(1))
+            InsertCommand.ExecuteNonQuery()
         Next
     End Sub
 
@@ -256,28 +256,28 @@ Public MustInherit Class HexObj
     ''' are inserted twice.
     ''' </summary>
     Protected Sub ProcessUsers()
-        Dim a As SqlCommand
-        Dim b As SqlCommand
-        Dim add As ArrayList
+        Dim FindCommand As SqlCommand
+        Dim InsertCommand As SqlCommand
+        Dim ToAdd As ArrayList
         Dim dr As IDataReader
         Dim accNum As Object
 
-        a = Connection.CreateCommand
-        b = Connection.CreateCommand
+        FindCommand = Connection.CreateCommand
+        InsertCommand = Connection.CreateCommand
 
-        a.CommandText = "SELECT * FROM Account WHERE NOT EXISTS (SELECT * FROM Hex_Users WHERE U_AccNum=AccountNumber)"
-        dr = a.ExecuteReader
-        add = New ArrayList
+        FindCommand.CommandText = "SELECT * FROM Account WHERE NOT EXISTS (SELECT * FROM Hex_Users WHERE U_AccNum=AccountNumber)"
+        dr = FindCommand.ExecuteReader
+        ToAdd = New ArrayList
         Do Until dr.Read = False
-            add.Add(dr("AccountNumber"))
+            ToAdd.Add(dr("AccountNumber"))
         Loop
         dr.Close()
 
-        For Each accNum In add
-            b.CommandText = "INSERT INTO Hex_Users (U_AccNum) VALUES (@AccNum)"
-            b.Parameters.Clear()
-            b.Parameters.AddWithValue("@AccNum", accNum)
-            b.ExecuteNonQuery()
+        For Each accNum In ToAdd
+            InsertCommand.CommandText = "INSERT INTO Hex_Users (U_AccNum) VALUES (@AccNum)"
+            InsertCommand.Parameters.Clear()
+            InsertCommand.Parameters.AddWithValue("@AccNum", accNum)
+            InsertCommand.ExecuteNonQuery()
         Next
     End Sub
 
@@ -353,19 +353,19 @@ Public MustInherit Class HexObj
     ''' </summary>
     Protected Function GetDataListValue(ByVal inData, ByVal PropertyName, ByVal DefaultValue)
         Dim i
-        Dim tmp
-        Dim tmp1
+        Dim Entries
+        Dim Pair
 
-        tmp = Split(inData, Chr(4))
+        Entries = Split(inData, Chr(4))
         GetDataListValue = ""
 
         ' An empty inData splits to an empty array, with UBound -1, so DefaultValue is returned.
-        If UBound(tmp) >= 0 Then
-            For i = LBound(tmp) To UBound(tmp)
-                tmp1 = Split(tmp(i), "|")
-                If UBound(tmp1) > 0 Then
-                    If UCase(PropertyName) = UCase(tmp1(0)) Then
-                        GetDataListValue = tmp1(1)
+        If UBound(Entries) >= 0 Then
+            For i = LBound(Entries) To UBound(Entries)
+                Pair = Split(Entries(i), "|")
+                If UBound(Pair) > 0 Then
+                    If UCase(PropertyName) = UCase(Pair(0)) Then
+                        GetDataListValue = Pair(1)
                         Exit For
                     End If
                 End If

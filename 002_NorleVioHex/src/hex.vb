@@ -49,8 +49,8 @@ Public Class HexConfig
         Doc = New XmlDocument
         Doc.Load(Location & "config.xml")
 
-        DBNode = (Doc.DocumentElement.SelectSingleNode("helmdb"))
-        PathNode = (Doc.DocumentElement.SelectSingleNode("paths"))
+        DBNode = Doc.DocumentElement.SelectSingleNode("helmdb")
+        PathNode = Doc.DocumentElement.SelectSingleNode("paths")
         LicenceNode = Doc.DocumentElement.SelectSingleNode("licence")
         HelmNode = Doc.DocumentElement.SelectSingleNode("helm")
         WindowsNode = Doc.DocumentElement.SelectSingleNode("windows")
@@ -81,7 +81,7 @@ Public Class HexConfig
 
         Cns = New SqlClient.SqlConnection(ConnectionString)
         Cns.Open()
-        If Not Cns.State = 1 Then Throw New Exception("Failed to Open Helm Database")
+        If Not Cns.State = ConnectionState.Open Then Throw New Exception("Failed to Open Helm Database")
         Cns.Close()
 
         Call Licence()
