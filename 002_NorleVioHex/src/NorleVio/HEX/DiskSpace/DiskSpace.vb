@@ -63,7 +63,7 @@ Namespace NorleVio.HEX.DiskSpace
                             End If
                         End If
                     Next
-                    If BreakdownType = 2 Then
+                    If BreakdownType = dBreakdownType.ADVANCED Then
                         'Insert mail box usage here ()
                         InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (@PackageId,@DomainName,'mail',@ItemId,@ItemTitle,@Size,@Count,1)"
                         ' The command comes from the caller and is reused for every insert, so
@@ -83,7 +83,7 @@ Namespace NorleVio.HEX.DiskSpace
                     oAcountList.MoveNext()
                 Next
                 oAcountList.Close()
-                If BreakdownType = 1 Then
+                If BreakdownType = dBreakdownType.STANDARD Then
                     ' In the total row the item id and title are empty and the count is fixed at
                     ' 0. Only the size is recorded.
                     InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (@PackageId,@DomainName,'mail','','',@Size,0,1)"
@@ -269,7 +269,7 @@ Namespace NorleVio.HEX.DiskSpace
                             End If
                         End If
                     Next
-                    If BreakdownType = 2 Then
+                    If BreakdownType = dBreakdownType.ADVANCED Then
                         'Insert mail box usage here ()
                         InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (@PackageId,@DomainName,'mail',@ItemId,@ItemTitle,@Size,@Count,1)"
                         InsertCommand.Parameters.Clear()
@@ -285,7 +285,7 @@ Namespace NorleVio.HEX.DiskSpace
                     oAcountList.MoveNext()
                 Next
                 oAcountList.Close()
-                If BreakdownType = 1 Then
+                If BreakdownType = dBreakdownType.STANDARD Then
                     InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (@PackageId,@DomainName,'mail','','',@Size,0,1)"
                     InsertCommand.Parameters.Clear()
                     InsertCommand.Parameters.AddWithValue("@PackageId", PackageId)

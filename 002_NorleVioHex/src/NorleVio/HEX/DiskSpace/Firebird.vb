@@ -47,7 +47,7 @@ Class Firebird
                     ' D_Count takes this running number. The third matching database's row carries
                     ' 3, and the total row carries the number matched.
                     DBUseInt += 1
-                    If Breakdown = 2 Then
+                    If Breakdown = dBreakdownType.ADVANCED Then
                         InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_AddOn, D_Count) VALUES (@PackageId,@DomainName,'fb',@ItemId,@ItemTitle,@Size,1,@Count)"
                         InsertCommand.Parameters.Clear()
                         InsertCommand.Parameters.AddWithValue("@PackageId", PackageId)
@@ -62,7 +62,7 @@ Class Firebird
                 myRecordSet.MoveNext()
             Next
             myRecordSet.Close()
-            If Breakdown = 1 Then
+            If Breakdown = dBreakdownType.STANDARD Then
                 InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_AddOn, D_Count) VALUES (@PackageId,@DomainName,'fb','','',@Size,1,@Count)"
                 InsertCommand.Parameters.Clear()
                 InsertCommand.Parameters.AddWithValue("@PackageId", PackageId)

@@ -52,7 +52,7 @@ Class hMailServer
                         End If
                     End If
                 Next
-                If BreakdownType = 2 Then
+                If BreakdownType = dBreakdownType.ADVANCED Then
                     InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (@PackageId,@DomainName,'mail',@ItemId,@ItemTitle,@Size,@Count,1)"
                     InsertCommand.Parameters.Clear()
                     InsertCommand.Parameters.AddWithValue("@PackageId", PackageId)
@@ -66,7 +66,7 @@ Class hMailServer
                 myRecordSet.MoveNext()
             Next
             myRecordSet.Close()
-            If BreakdownType = 1 Then
+            If BreakdownType = dBreakdownType.STANDARD Then
                 ' The total row stores count 0; message counts are kept only on per-account rows.
                 InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (@PackageId,@DomainName,'mail','','',@Size,0,1)"
                 InsertCommand.Parameters.Clear()

@@ -52,7 +52,7 @@ Namespace NorleVio.HEX.DiskSpace
                     Next
                     ' The per-account row is written only after that account's folders in every
                     ' location have been summed.
-                    If BreakdownType = 2 Then
+                    If BreakdownType = dBreakdownType.ADVANCED Then
                         InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (@PackageId,@DomainName,'mail',@ItemId,@ItemTitle,@Size,@Count,1)"
                         InsertCommand.Parameters.Clear()
                         InsertCommand.Parameters.Add(New SqlParameter("@PackageId", PackageId))
@@ -68,7 +68,7 @@ Namespace NorleVio.HEX.DiskSpace
                     PostOfficeAccountManager.MoveNext()
                 Next
                 PostOfficeAccountManager.Close()
-                If BreakdownType = 1 Then
+                If BreakdownType = dBreakdownType.STANDARD Then
                     ' The total row has an empty item id and title and a count of 0.
                     InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (@PackageId,@DomainName,'mail','','',@Size,0,1)"
                     InsertCommand.Parameters.Clear()
@@ -235,7 +235,7 @@ Namespace NorleVio.HEX.DiskSpace
                                 Cmd.CommandText = "SELECT COALESCE(SUM(Size)*8, 0) from [" & Replace(Databases("DBName").Value & "", "]", "]]") & "].dbo.sysfiles WHERE filename LIKE '%.ldf%'"
                                 LDFSize = Cmd.ExecuteScalar
                             End If
-                            If Breakdown = 2 Then
+                            If Breakdown = dBreakdownType.ADVANCED Then
                                 InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_AddOn, D_Count) VALUES (@PackageId,@DomainName,'sql2000_log',@ItemId,@ItemTitle,@Size, 1,1)"
                                 InsertCommand.Parameters.Clear()
                                 InsertCommand.Parameters.Add(New SqlParameter("@PackageId", PackageId))
@@ -265,7 +265,7 @@ Namespace NorleVio.HEX.DiskSpace
                     Databases.MoveNext()
                 Next
                 Databases.Close()
-                If Breakdown = 1 Then
+                If Breakdown = dBreakdownType.STANDARD Then
                     ' Total rows carry the number of databases measured in D_Count, and the same
                     ' count goes on both the data and log rows.
                     InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_AddOn, D_Count) VALUES (@PackageId,@DomainName,'sql2000','','',@Size,1, @Count)"

@@ -82,7 +82,7 @@ Namespace NorleVio.HEX.DiskSpace
                             End If
                         End If
                     Next
-                    If BreakdownType = 2 And AccountHasDir Then
+                    If BreakdownType = dBreakdownType.ADVANCED And AccountHasDir Then
                         InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (" & _
                                                     "@PackageId, @DomainName, 'mail', @ItemId, @ItemTitle, @Size, @Count, 1)"
                         ' The caller reuses this command for every row, so the old parameters must
@@ -104,7 +104,7 @@ Namespace NorleVio.HEX.DiskSpace
 
                 ' The domain row leaves item id and title empty and stores 0 as the count, not the
                 ' file total.
-                If BreakdownType = 1 And InsertIt Then
+                If BreakdownType = dBreakdownType.STANDARD And InsertIt Then
                     InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (" & _
                         "@PackageId, @DomainName, 'mail', '', '', @Size, 0, 1)"
                     InsertCommand.Parameters.Clear()

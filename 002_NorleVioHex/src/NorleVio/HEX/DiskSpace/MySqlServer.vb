@@ -80,7 +80,7 @@ Namespace NorleVio.HEX.DiskSpace
                             ' iCount counts only the databases that were measured.
                             iCount += 1
 
-                            If Breakdown = 2 Then
+                            If Breakdown = dBreakdownType.ADVANCED Then
                                 InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_AddOn, D_Count) VALUES (" & _
                                     "@PackageId, @DomainName, 'mysql', @ItemId, @ItemTitle, @Size, 1, 1)"
                                 InsertCommand.Parameters.Clear()
@@ -98,7 +98,7 @@ Namespace NorleVio.HEX.DiskSpace
                 oDatabases.Close()
 
                 ' This row is written even when no database matched, with size 0 and count 0.
-                If Breakdown = 1 Then
+                If Breakdown = dBreakdownType.STANDARD Then
                     InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_AddOn, D_Count) VALUES (" & _
                         "@PackageId, @DomainName, 'mysql', '', '', @Size, 1, @Count)"
                     InsertCommand.Parameters.Clear()
