@@ -266,7 +266,6 @@ Imports System.IO
         If InterfaceID = "50" Then Return True 'msdaemon/firebird
         If InterfaceID = "55" Then Return True 'sql2005
         If InterfaceID = "60" Then Return True 'hmailserver
-        If InterfaceID = "50" Then Return True 'msdaemon/firebird
         If InterfaceID = "70" Then Return True 'mysql5
         Return False
     End Function
@@ -403,9 +402,9 @@ Imports System.IO
             _BreakdownType = CType(Integer.Parse(Settings.GetAttribute("breakdown")), dBreakdownType)
             Return _BreakdownType
         Catch ex As Exception
-            ' On any failure 1 is returned, which need not match _BreakdownType.
+            ' On any failure STANDARD is returned, which need not match _BreakdownType.
             WriteError(ex)
-            Return 1
+            Return dBreakdownType.STANDARD
         End Try
     End Function
 
@@ -498,7 +497,7 @@ Imports System.IO
         Try
             If Not HasReadServiceSets Then ReadServiceSets()
             Dim Command As SqlClient.SqlCommand = Connection.CreateCommand
-            Dim MailReader As SqlClient.SqlDataReader
+            Dim ServiceSetReader As SqlClient.SqlDataReader
             CalculateDiskspaceUse = New cDiskSpaceData
             Dim HelmOtherSpace As Decimal = Decimal.Zero
             Dim HelmSpace As Decimal = Decimal.Zero
@@ -507,7 +506,7 @@ Imports System.IO
             Dim Domain As String
             Dim PackageId As String
             Dim HasWeb As Boolean
-            Dim Cpkg As Object = CreateObject("HELM.CWebSite")
+            Dim WebSite As Object = CreateObject("HELM.CWebSite")
             Dim Dom As Object = CreateObject("HELM.CDomain")
             Dim Pkg As Object = CreateObject("Helm.CPackage")
             lLine = 1
@@ -539,7 +538,7 @@ Imports System.IO
 
             If HasWeb Then
                 lLine = 5
-                Dim WebPath As String = CStr(Cpkg.GetWebPhysicalPathEx(DomainId))
+                Dim WebPath As String = CStr(WebSite.GetWebPhysicalPathEx(DomainId))
                 Dim Server As String = ServerNetBiosName(Domain)
 
                 ' The web path is reached through the server's administrative share:
@@ -550,7 +549,7 @@ Imports System.IO
                 ' service sets are measured and Total equals Additional.
                 If ItemInfo.Exists And ((BreakdownType() = dBreakdownType.ADVANCED) Or Manual) Then
                     Dim SubDir As DirectoryInfo
-                    Dim MainDir As FileInfo
+                    Dim RootFile As FileInfo
                     Dim Size As Decimal
                     For Each SubDir In ItemInfo.GetDirectories()
                         Size = FolderSize(SubDir)
@@ -576,14 +575,14 @@ Imports System.IO
                         End If
                         CalculateDiskspaceUse.Total = CalculateDiskspaceUse.Total + Size
                     Next SubDir
-                    For Each MainDir In ItemInfo.GetFiles
+                    For Each RootFile In ItemInfo.GetFiles
                         ' File lengths are bytes and dividing by 1024 gives KB, as FolderSize
                         ' does: 5120 bytes adds 5. Root files go into both running sums, but
                         ' each mode writes only one of them.
-                        HelmOtherSpace = HelmOtherSpace + MainDir.Length / 1024
-                        CalculateDiskspaceUse.Total = CalculateDiskspaceUse.Total + MainDir.Length / 1024
-                        HelmSpace = HelmSpace + MainDir.Length / 1024
-                    Next MainDir
+                        HelmOtherSpace = HelmOtherSpace + RootFile.Length / 1024
+                        CalculateDiskspaceUse.Total = CalculateDiskspaceUse.Total + RootFile.Length / 1024
+                        HelmSpace = HelmSpace + RootFile.Length / 1024
+                    Next RootFile
                     lLine = 6
                     If BreakdownType() = dBreakdownType.ADVANCED Then
                         ' The 'other' row is written only in ADVANCED mode, while folders
@@ -609,12 +608,12 @@ Imports System.IO
             ' connection, leaving Command's connection free for the statements GetUse runs
             ' while the reader is open.
             Dim MainCon As SqlClient.SqlConnection = Cfg.NewConnection
-            Dim MailCmd As SqlClient.SqlCommand = MainCon.CreateCommand
-            MailCmd.CommandText = "SELECT * FROM HostDomain_ServiceSet WHERE DomainId=" & DomainId
-            MailReader = MailCmd.ExecuteReader
+            Dim ServiceSetCmd As SqlClient.SqlCommand = MainCon.CreateCommand
+            ServiceSetCmd.CommandText = "SELECT * FROM HostDomain_ServiceSet WHERE DomainId=" & DomainId
+            ServiceSetReader = ServiceSetCmd.ExecuteReader
             lLine = 9
-            While MailReader.Read
-                Dim ServiceSetId As String = MailReader("ServiceSetId")
+            While ServiceSetReader.Read
+                Dim ServiceSetId As String = ServiceSetReader("ServiceSetId")
                 ' Only enabled sets are measured; a failing set is logged and skipped so the
                 ' others still count.
                 If EnabledServiceSets.Contains(ServiceSetId) Then
@@ -627,7 +626,7 @@ Imports System.IO
                     End Try
                 End If
             End While
-            MailReader.Close()
+            ServiceSetReader.Close()
             MainCon.Close()
             CalculateDiskspaceUse.Total = CalculateDiskspaceUse.Total + CalculateDiskspaceUse.Additional
             lLine = 10
@@ -666,7 +665,7 @@ Imports System.IO
 
             Dim Dom As Object = CreateObject("HELM.CDomain")
             Dim Rset As Object = Dom.SearchEx(, , , , , )
-            Dim thing2 As Decimal
+            Dim DomainUse As Decimal
 
             SpaceList = New Collections.Specialized.ListDictionary
             Packages = New Collections.Specialized.ListDictionary
@@ -674,16 +673,16 @@ Imports System.IO
                 ' Reopened before each domain because the per-domain work runs on this shared
                 ' Connection.
                 If Command.Connection.State <> ConnectionState.Open Then Command.Connection.Open()
-                Dim tVal As Object = LCase(Rset("DomainName").Value)
+                Dim DomainKey As Object = LCase(Rset("DomainName").Value)
                 If BreakdownType() = dBreakdownType.ADVANCED Then
-                    thing2 = CalculateDiskspaceUse(CLng(Rset("DomainId").Value)).Total
+                    DomainUse = CalculateDiskspaceUse(CLng(Rset("DomainId").Value)).Total
                 Else
-                    thing2 = CalculateDiskspaceUse(CLng(Rset("DomainId").Value)).Additional
+                    DomainUse = CalculateDiskspaceUse(CLng(Rset("DomainId").Value)).Additional
                 End If
                 ' Two domains with the same lower-cased name make Add throw; the outer Catch
                 ' then ends the run with the remaining domains unmeasured.
-                SpaceList.Add(tVal, thing2)
-                Packages.Add(tVal, Rset("PackageId").Value)
+                SpaceList.Add(DomainKey, DomainUse)
+                Packages.Add(DomainKey, Rset("PackageId").Value)
                 Rset.MoveNext()
             End While
         Catch ex As Exception
@@ -754,20 +753,20 @@ Imports System.IO
             XmlDoc.Load(Filename)
 
             Dim DomainNode As DictionaryEntry
-            Dim RootNode As XmlElement
+            Dim ChildNode As XmlElement
             Dim nsm As XmlNamespaceManager = New XmlNamespaceManager(XmlDoc.NameTable)
             nsm.AddNamespace("rs", "urn:schemas-microsoft-com:rowset")
             nsm.AddNamespace("z", "#RowsetSchema")
-            Dim ChildNode As XmlElement = XmlDoc.DocumentElement.SelectSingleNode("rs:data/rs:insert", nsm)
+            Dim RootNode As XmlElement = XmlDoc.DocumentElement.SelectSingleNode("rs:data/rs:insert", nsm)
             For Each DomainNode In SpaceList
-                RootNode = XmlDoc.CreateElement("z", "row", "#RowsetSchema")
-                RootNode.SetAttribute("DomainName", CType(DomainNode.Key, String))
-                RootNode.SetAttribute("LogType", "3")
+                ChildNode = XmlDoc.CreateElement("z", "row", "#RowsetSchema")
+                ChildNode.SetAttribute("DomainName", CType(DomainNode.Key, String))
+                ChildNode.SetAttribute("LogType", "3")
                 ' Date parts are not zero padded, so seven minutes past the hour shows as
                 ' ":7:".
-                RootNode.SetAttribute("UsageDateTime", Now.Year & "-" & Now.Month & "-" & Now.Day & " " & Now.Hour & ":" & Now.Minute & ":" & Now.Second)
-                RootNode.SetAttribute("UsageKBytes", CType(DomainNode.Value, Decimal).ToString(System.Globalization.CultureInfo.CreateSpecificCulture("en-GB").NumberFormat))
-                ChildNode.AppendChild(RootNode)
+                ChildNode.SetAttribute("UsageDateTime", Now.Year & "-" & Now.Month & "-" & Now.Day & " " & Now.Hour & ":" & Now.Minute & ":" & Now.Second)
+                ChildNode.SetAttribute("UsageKBytes", CType(DomainNode.Value, Decimal).ToString(System.Globalization.CultureInfo.CreateSpecificCulture("en-GB").NumberFormat))
+                RootNode.AppendChild(ChildNode)
             Next DomainNode
             XmlDoc.Save(Filename)
         Catch ex As Exception
@@ -831,7 +830,7 @@ Imports System.IO
             Dim Pkg As Object
             Dim RS As Object
             Select Case UserAccessLevel
-                Case 0 'admin
+                Case UserLevel.ACL_ADMIN
                     Pkg = CreateObject("HELM.CPackage")
                     RS = Pkg.SearchEx
                     While Not RS.EOF
@@ -839,7 +838,7 @@ Imports System.IO
                         RS.MoveNext()
                     End While
                     RS.Close()
-                Case 1 'reseller
+                Case UserLevel.ACL_RESELLER
                     Resellers = CreateObject("HELM.CUser")
                     RS = Resellers.SearchEx(, , , , UName)
                     Dim Resellerid As String
@@ -855,7 +854,7 @@ Imports System.IO
                         RS.MoveNext()
                     End While
                     RS.Close()
-                Case 2 'endUser
+                Case UserLevel.ACL_USER
                     Pkg = CreateObject("HELM.CPackage")
                     RS = Pkg.SearchEx(, UName)
                     While Not RS.EOF
@@ -890,12 +889,12 @@ Imports System.IO
 
             CommandSingleResult.CommandText = "SELECT D_DiskSpaceProcessed FROM Hex_Domains WHERE D_DomainName=@DomainName"
             CommandSingleResult.Parameters.AddWithValue("@DomainName", If(DomainName, ""))
-            Dim Tmp As Object = CommandSingleResult.ExecuteScalar()
+            Dim Processed As Object = CommandSingleResult.ExecuteScalar()
 
             ' With no Hex_Domains row mLastDate keeps its earlier value, from a previous call
             ' or the field's default.
-            If Not Tmp Is Nothing Then
-                mLastDate = CType(Tmp, Date)
+            If Not Processed Is Nothing Then
+                mLastDate = CType(Processed, Date)
             End If
         Catch ex As Exception
             WriteError(ex)
@@ -913,9 +912,9 @@ Imports System.IO
             Dim CommandSingleResult = Connection.CreateCommand
             CommandSingleResult.CommandText = "SELECT D_DiskSpaceProcessed FROM Hex_Domains WHERE D_DomainName=@DomainName"
             CommandSingleResult.Parameters.AddWithValue("@DomainName", If(DomainName, ""))
-            Dim Tmp As Object = CommandSingleResult.ExecuteScalar()
-            If Not Tmp Is Nothing Then
-                mLastDate = CType(Tmp, Date)
+            Dim Processed As Object = CommandSingleResult.ExecuteScalar()
+            If Not Processed Is Nothing Then
+                mLastDate = CType(Processed, Date)
             End If
         Catch ex As Exception
             WriteError(ex)
@@ -930,13 +929,13 @@ Imports System.IO
             ' An access level other than 0, 1 or 2 leaves RS as Nothing; the loop below then
             ' throws and the error is only logged.
             Select Case UserAccessLevel
-                Case 0 'admin
+                Case UserLevel.ACL_ADMIN
                     Pkg = CreateObject("HELM.CPackage")
                     RS = Pkg.SearchEx
-                Case 1 'reseller
+                Case UserLevel.ACL_RESELLER
                     Pkg = CreateObject("HELM.CPackage")
                     RS = Pkg.SearchEx(, , UName)
-                Case 2 'endUser
+                Case UserLevel.ACL_USER
                     Pkg = CreateObject("HELM.CPackage")
                     RS = Pkg.SearchEx(, UName)
             End Select
