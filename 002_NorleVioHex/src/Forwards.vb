@@ -221,10 +221,10 @@ Imports System.DirectoryServices
         Try
             Dim cmd As SqlClient.SqlCommand
             Dim oRs As Object
-            Dim klugesList As ArrayList
-            Dim kluges As String()
+            Dim DomainIdList As ArrayList
+            Dim DomainIds As String()
             If Cfg.Ver329 Then
-                klugesList = New ArrayList
+                DomainIdList = New ArrayList
                 cmd = Connection.CreateCommand()
 
                 Dim oDomain As Object = CreateObject("HELM.CDOmain")
@@ -246,48 +246,48 @@ Imports System.DirectoryServices
                     Case DML_PLAN
                         Dim oPack As Object
                         Dim rsd As Object
-                        Dim PlanId As Integer
+                        Dim PackageId As Integer
                         Dim rs As Object
                         oPack = CreateObject("HELM.CPackage")
-                        ' Lists the packages under plan Item. PlanId then holds each package's
-                        ' PackageId, used to gather that package's domains.
+                        ' Lists the packages under plan Item, then gathers each package's
+                        ' domains.
                         rsd = oPack.SearchEx(, , , , , CInt(Item))
                         While Not rsd.Eof
-                            PlanId = rsd("PackageId").Value
-                            rs = oDomain.SearchEx(, , , , PlanId)
+                            PackageId = rsd("PackageId").Value
+                            rs = oDomain.SearchEx(, , , , PackageId)
                             While Not rs.Eof
-                                klugesList.Add(rs("DomainId").Value.ToString)
+                                DomainIdList.Add(rs("DomainId").Value.ToString)
                                 rs.MoveNext()
                             End While
                             rs.Close()
                             rsd.MoveNext()
                         End While
                         rsd.Close()
-                        kluges = klugesList.ToArray(GetType(String))
+                        DomainIds = DomainIdList.ToArray(GetType(String))
                         ' Returning 0 here avoids building an empty IN () list.
-                        If kluges.Length = 0 Then Return 0
-                        Dim sKluges As String = Join(kluges, ",")
-                        cmd.CommandText = "SELECT COUNT(*) AS Cnt FROM HostDomainProperty WHERE PropertyName = 'WebForwardingURL' AND PropertyValue NOT LIKE '' AND DomainId IN (" & sKluges & ")"
+                        If DomainIds.Length = 0 Then Return 0
+                        Dim PlanDomainIds As String = Join(DomainIds, ",")
+                        cmd.CommandText = "SELECT COUNT(*) AS Cnt FROM HostDomainProperty WHERE PropertyName = 'WebForwardingURL' AND PropertyValue NOT LIKE '' AND DomainId IN (" & PlanDomainIds & ")"
                         Return cmd.ExecuteScalar
                 End Select
 
                 While Not oRs.Eof
-                    klugesList.Add(oRs("DomainId").Value.ToString)
+                    DomainIdList.Add(oRs("DomainId").Value.ToString)
                     oRs.MoveNext()
                 End While
                 oRs.Close()
 
-                kluges = klugesList.ToArray(GetType(String))
+                DomainIds = DomainIdList.ToArray(GetType(String))
                 ' No domains at this level means no forwards, and an empty IN () list is never
                 ' sent.
-                If kluges.Length = 0 Then Return 0
+                If DomainIds.Length = 0 Then Return 0
 
-                Dim sInKluge As String = Join(kluges, ",")
+                Dim DomainIdText As String = Join(DomainIds, ",")
 
-                cmd.CommandText = "SELECT COUNT(*) AS Cnt FROM HostDomainProperty WHERE PropertyName = 'WebForwardingURL' AND PropertyValue NOT LIKE '' AND DomainId IN (" & sInKluge & ")"
+                cmd.CommandText = "SELECT COUNT(*) AS Cnt FROM HostDomainProperty WHERE PropertyName = 'WebForwardingURL' AND PropertyValue NOT LIKE '' AND DomainId IN (" & DomainIdText & ")"
                 Return cmd.ExecuteScalar
             Else
-                klugesList = New ArrayList
+                DomainIdList = New ArrayList
                 cmd = Connection.CreateCommand()
 
                 Dim oDomain As Object = CreateObject("HELM.CDOmain")
@@ -317,32 +317,32 @@ Imports System.DirectoryServices
                             PackageId = rsd("PackageId").Value
                             rs = oDomain.SearchEx(, , , , PackageId)
                             While Not rs.Eof
-                                klugesList.Add(rs("DomainId").Value.ToString)
+                                DomainIdList.Add(rs("DomainId").Value.ToString)
                                 rs.MoveNext()
                             End While
                             rs.Close()
                             rsd.MoveNext()
                         End While
                         rsd.Close()
-                        kluges = klugesList.ToArray(GetType(String))
-                        If kluges.Length = 0 Then Return 0
-                        Dim sKluges As String = Join(kluges, ",")
-                        cmd.CommandText = "SELECT COUNT(*) AS Cnt FROM Hex_Forwards WHERE F_DomainId IN (" & sKluges & ")"
+                        DomainIds = DomainIdList.ToArray(GetType(String))
+                        If DomainIds.Length = 0 Then Return 0
+                        Dim PlanDomainIds As String = Join(DomainIds, ",")
+                        cmd.CommandText = "SELECT COUNT(*) AS Cnt FROM Hex_Forwards WHERE F_DomainId IN (" & PlanDomainIds & ")"
                         Return cmd.ExecuteScalar
                 End Select
 
                 While Not oRs.Eof
-                    klugesList.Add(oRs("DomainId").Value.ToString)
+                    DomainIdList.Add(oRs("DomainId").Value.ToString)
                     oRs.MoveNext()
                 End While
                 oRs.Close()
 
-                kluges = klugesList.ToArray(GetType(String))
-                If kluges.Length = 0 Then Return 0
+                DomainIds = DomainIdList.ToArray(GetType(String))
+                If DomainIds.Length = 0 Then Return 0
 
-                Dim sInKluge As String = Join(kluges, ",")
+                Dim DomainIdText As String = Join(DomainIds, ",")
 
-                cmd.CommandText = "SELECT COUNT(*) AS Cnt FROM Hex_Forwards WHERE F_DomainId IN (" & sInKluge & ")"
+                cmd.CommandText = "SELECT COUNT(*) AS Cnt FROM Hex_Forwards WHERE F_DomainId IN (" & DomainIdText & ")"
                 Return cmd.ExecuteScalar
             End If
         Catch ex As Exception
