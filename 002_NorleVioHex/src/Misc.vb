@@ -72,10 +72,10 @@ Public Class Misc
             Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & SiteId & "/Root"
 
             Dim SiteEntry As New DirectoryEntry(MetaPath)
-            Dim objLoadBal As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
-            If objLoadBal.Count = 0 Then objLoadBal.Add(GetDefaultDefaultDocuments(DomainName, ServerName))
+            Dim DocsProperty As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
+            If DocsProperty.Count = 0 Then DocsProperty.Add(GetDefaultDefaultDocuments(DomainName, ServerName))
 
-            Dim Docs As String = objLoadBal(0)
+            Dim Docs As String = DocsProperty(0)
             Docs = Docs.Replace("hex_nothing" & ",", "")
             Docs = Docs.Replace("," & "hex_nothing", "")
             Docs = Docs.Replace("hex_nothing", "")
@@ -147,10 +147,10 @@ Public Class Misc
             Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & SiteId & "/Root"
 
             Dim SiteEntry As New DirectoryEntry(MetaPath)
-            Dim objLoadBal As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
-            If objLoadBal.Count = 0 Then objLoadBal.Add(GetDefaultDefaultDocuments(DomainName, ServerName))
+            Dim DocsProperty As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
+            If DocsProperty.Count = 0 Then DocsProperty.Add(GetDefaultDefaultDocuments(DomainName, ServerName))
 
-            Dim Docs As String = objLoadBal(0)
+            Dim Docs As String = DocsProperty(0)
 
             Docs = Docs.Replace("hex_nothing" & ",", "")
             Docs = Docs.Replace("," & "hex_nothing", "")
@@ -224,10 +224,10 @@ Public Class Misc
             Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & SiteId & "/Root"
 
             Dim SiteEntry As New DirectoryEntry(MetaPath)
-            Dim objLoadBal As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
-            If objLoadBal.Count = 0 Then objLoadBal.Add(GetDefaultDefaultDocuments(DomainName, ServerName))
+            Dim DocsProperty As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
+            If DocsProperty.Count = 0 Then DocsProperty.Add(GetDefaultDefaultDocuments(DomainName, ServerName))
 
-            Dim Docs As String = objLoadBal(0)
+            Dim Docs As String = DocsProperty(0)
             Dim x As Integer
             Dim SwapHold As String
             Dim SwapHold2 As String
@@ -298,8 +298,8 @@ Public Class Misc
 
             Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC"
             Dim SiteEntry As New DirectoryEntry(MetaPath)
-            Dim objLoadBal As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
-            Return objLoadBal(0)
+            Dim DocsProperty As PropertyValueCollection = SiteEntry.Properties("DefaultDoc")
+            Return DocsProperty(0)
         Catch ex As Exception
             WriteError(ex)
             Return ""
@@ -326,11 +326,11 @@ Public Class Misc
             Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & SiteID & "/Root"
 
             Dim SiteEntry As New DirectoryEntry(MetaPath)
-            Dim objLoadBal As PropertyValueCollection
+            Dim DocsProperty As PropertyValueCollection
 
             If SiteEntry.Properties.Contains("DefaultDoc") Then
-                objLoadBal = SiteEntry.Properties("DefaultDoc")
-                Dim Ans As String = objLoadBal(0)
+                DocsProperty = SiteEntry.Properties("DefaultDoc")
+                Dim Ans As String = DocsProperty(0)
                 Ans = Ans.Replace("hex_nothing" & ",", "nd")
                 Ans = Ans.Replace("," & "hex_nothing", "nd")
                 Ans = Ans.Replace("hex_nothing", "nd")
@@ -349,14 +349,14 @@ Public Class Misc
             If Not ModuleAvailable("tempurl") Then Throw New Exception("Module Unavailable")
 
             Dim Retrieve As SqlClient.SqlCommand
-            Dim d As String
+            Dim TempURL As String
             Retrieve = Connection.CreateCommand
             Retrieve.CommandText = "SELECT D_TempURL FROM Hex_Domains WHERE D_DomainName=@DomainName"
             Retrieve.Parameters.Add(New SqlClient.SqlParameter("@DomainName", DomainName))
-            d = Retrieve.ExecuteScalar
-            If d Is Nothing Then d = ""
-            If d.Length > 0 Then d = "http://" & d
-            Return d
+            TempURL = Retrieve.ExecuteScalar
+            If TempURL Is Nothing Then TempURL = ""
+            If TempURL.Length > 0 Then TempURL = "http://" & TempURL
+            Return TempURL
         Catch ex As Exception
             WriteError(ex)
             Return ""
@@ -364,7 +364,7 @@ Public Class Misc
     End Function
 
     Public Function AddTempURL(ByVal DomainName As String) As Boolean
-        Dim Username As String = ""
+        Dim TempDomain As String = ""
         Dim Stage As Integer = 0
         Dim SkipTempURLDNS As Boolean
         Try
@@ -374,7 +374,7 @@ Public Class Misc
             Dim Retrieve As SqlClient.SqlCommand
             Retrieve = Connection.CreateCommand
             Retrieve.CommandText = "SELECT S_Value FROM Hex_Settings WHERE S_AccNum='admin' AND S_Id='tempdomain'"
-            Username = Retrieve.ExecuteScalar
+            TempDomain = Retrieve.ExecuteScalar
 
             Retrieve.CommandText = "SELECT COUNT(*) FROM Hex_Settings WHERE S_AccNum='admin' AND S_Id='skiptempurldns' AND S_Value='1'"
             SkipTempURLDNS = (Integer.Parse(Retrieve.ExecuteScalar) > 0)
@@ -387,9 +387,9 @@ Public Class Misc
 
             Dim DomainObj, IPObj, WebObj
             DomainObj = CreateObject("HELM.CDomain")
-            Dim UserID As Integer
-            With DomainObj.SearchEx(, , , Trim(Username))
-                UserID = CInt(!DomainId.Value)
+            Dim TempDomainId As Integer
+            With DomainObj.SearchEx(, , , Trim(TempDomain))
+                TempDomainId = CInt(!DomainId.Value)
                 .Close()
             End With
             Dim DomainId As Integer
@@ -399,7 +399,7 @@ Public Class Misc
             End With
 
             Stage = 3
-            Dim Addon As String = DomainName + "." + Username
+            Dim Addon As String = DomainName + "." + TempDomain
 
             Dim ServerName As String = MyBase.ServerName(DomainName)
             Dim MetaPath As String = "IIS://" & ServerName & "/W3SVC/" & MyBase.GetIISSite(DomainName, ServerName)
@@ -430,7 +430,7 @@ Public Class Misc
             If Not SkipTempURLDNS Then
                 Dim DNS
                 DNS = CreateObject("Helm.cDNS")
-                DNS.CreateARecordEx(UserID, DomainName, IP, True)
+                DNS.CreateARecordEx(TempDomainId, DomainName, IP, True)
             End If
 
             Stage = 6
@@ -442,7 +442,7 @@ Public Class Misc
             Return True
         Catch ex As Exception
             WriteError(ex)
-            WriteError(New Exception("Above error occured on stage " & Stage & " using domain: " & Username))
+            WriteError(New Exception("Above error occured on stage " & Stage & " using domain: " & TempDomain))
             Return False
         End Try
     End Function
@@ -455,19 +455,19 @@ Public Class Misc
             Retrieve = Connection.CreateCommand
             Retrieve.CommandText = "SELECT D_TempURL FROM Hex_Domains WHERE D_DomainName=@DomainName"
             Retrieve.Parameters.Add(New SqlClient.SqlParameter("@DomainName", DomainName))
-            Dim td As String
+            Dim TempURL As String
 
-            td = CStr(Retrieve.ExecuteScalar)
+            TempURL = CStr(Retrieve.ExecuteScalar)
 
-            Dim d As String = td.ToLower.Replace(DomainName.ToLower + ".", "")
+            Dim TempDomain As String = TempURL.ToLower.Replace(DomainName.ToLower + ".", "")
 
             Dim IP As String = WebIP(DomainName)
 
             Dim DomainObj, IPObj, WebObj
             DomainObj = CreateObject("HELM.CDomain")
-            Dim UserID As Integer
-            With DomainObj.SearchEx(, , , d, , )
-                UserID = CInt(!DomainId.Value)
+            Dim TempDomainId As Integer
+            With DomainObj.SearchEx(, , , TempDomain, , )
+                TempDomainId = CInt(!DomainId.Value)
                 .Close()
             End With
             Dim DomainId As Integer
@@ -486,7 +486,7 @@ Public Class Misc
             Dim Binding As String
             Dim RemovedBind As Boolean = False
             For Each Binding In BindingsColl
-                If Binding.ToLower.Trim = IPMask + ":80:" + td.ToLower Then
+                If Binding.ToLower.Trim = IPMask + ":80:" + TempURL.ToLower Then
                     BindingsColl.Remove(Binding)
                     RemovedBind = True
                     Exit For
@@ -497,7 +497,7 @@ Public Class Misc
             Dim DNS As Object
             Try
                 DNS = CreateObject("Helm.cDNS")
-                DNS.RemoveARecordEx(UserID, DomainName, IP, True)
+                DNS.RemoveARecordEx(TempDomainId, DomainName, IP, True)
             Catch
             End Try
             Retrieve.CommandText = "UPDATE Hex_Domains SET D_TempUrl='' WHERE D_DomainName=@DomainName"
