@@ -23,12 +23,12 @@ Imports System.DirectoryServices
         End Sub
     End Class
     ''' <summary>
-    ''' Mappings keys "SERVER__path" to P_ID, MappingsR maps P_ID to path, MappingsS maps P_ID to
-    ''' upper-case server; all are rebuilt by ListMappingInternal.
+    ''' Mappings keys "SERVER__path" to P_ID, MappingPaths maps P_ID to path, MappingServers maps
+    ''' P_ID to upper-case server; all are rebuilt by ListMappingInternal.
     ''' </summary>
     Private Mappings As ListDictionary
-    Private MappingsS As ListDictionary
-    Private MappingsR As ListDictionary
+    Private MappingServers As ListDictionary
+    Private MappingPaths As ListDictionary
     Private MappingList As ArrayList
     ''' <summary>
     ''' -1 places the cursor before the first mapping.
@@ -85,7 +85,7 @@ Imports System.DirectoryServices
     End Function
 
     Public Function MappingServerName() As String
-        Return MappingsS(MappingNumber)
+        Return MappingServers(MappingNumber)
     End Function
 
     Public Sub DeleteMapping(ByVal ID As String)
@@ -138,8 +138,8 @@ Imports System.DirectoryServices
 
     Private Function ListMappingInternal(ByVal PHPPath As String)
         Mappings = New ListDictionary
-        MappingsR = New ListDictionary
-        MappingsS = New ListDictionary
+        MappingPaths = New ListDictionary
+        MappingServers = New ListDictionary
         MappingList = New ArrayList
         Dim cmd As SqlCommand = Connection.CreateCommand
         ' Rows for server 'all' are never loaded. Of two rows with the same server and path, for
@@ -150,19 +150,19 @@ Imports System.DirectoryServices
             If CStr(r("P_Map")) = "DEFAULT" Then
                 ' Only the server is upper-cased: server web1 with path C:\php5\php.exe gives key
                 ' "WEB1__C:\php5\php.exe", and lookups must match the path's case.
-                Mappings(CStr(r("P_Server")).ToUpper & "__" & PHPPath) = Int32.Parse(CStr(r("P_ID")))
-                MappingsR.Add(Int32.Parse(CStr(r("P_ID"))), PHPPath)
-                MappingsS.Add(Int32.Parse(CStr(r("P_ID"))), CStr(r("P_Server")).ToUpper)
+                Mappings(CStr(r("P_Server")).ToUpper & "__" & PHPPath) = CInt(r("P_ID"))
+                MappingPaths.Add(CInt(r("P_ID")), PHPPath)
+                MappingServers.Add(CInt(r("P_ID")), CStr(r("P_Server")).ToUpper)
 
             Else
-                Mappings(CStr(r("P_Server")).ToUpper & "__" & CStr(r("P_Map"))) = Int32.Parse(CStr(r("P_ID")))
-                MappingsR.Add(Int32.Parse(CStr(r("P_ID"))), CStr(r("P_Map")))
-                MappingsS.Add(Int32.Parse(CStr(r("P_ID"))), CStr(r("P_Server")).ToUpper)
+                Mappings(CStr(r("P_Server")).ToUpper & "__" & CStr(r("P_Map"))) = CInt(r("P_ID"))
+                MappingPaths.Add(CInt(r("P_ID")), CStr(r("P_Map")))
+                MappingServers.Add(CInt(r("P_ID")), CStr(r("P_Server")).ToUpper)
 
             End If
             ' The list keeps the raw P_Map, so DEFAULT rows report "DEFAULT" rather than the
             ' resolved path.
-            MappingList.Add(New Mapping(Int32.Parse(CStr(r("P_ID"))), CStr(r("P_Title")), CStr(r("P_Map"))))
+            MappingList.Add(New Mapping(CInt(r("P_ID")), CStr(r("P_Title")), CStr(r("P_Map"))))
         End While
         r.Close()
     End Function
@@ -182,17 +182,17 @@ Imports System.DirectoryServices
             'Our servers just use /1
 
             Dim obEntry As New System.DirectoryServices.DirectoryEntry(ADSIEntry)
-            Dim k As PropertyValueCollection = obEntry.Properties("scriptmaps")
+            Dim ScriptMaps As PropertyValueCollection = obEntry.Properties("scriptmaps")
             Dim ScriptMap As String
             Dim id As Integer = 0
-            For Each ScriptMap In k
-                Dim qq() As String = Split(ScriptMap, ",")
+            For Each ScriptMap In ScriptMaps
+                Dim Fields() As String = Split(ScriptMap, ",")
                 ' Script map entries are comma separated; the second field is the interpreter
                 ' path.
-                If qq(0) = ".php" Then
-                    If Mappings.Contains(siteName.ToUpper & "__" & qq(1)) Then
-                        id = Mappings(siteName.ToUpper & "__" & qq(1))
-                        If Trim(UCase(MappingsS(id))) = Trim(UCase(siteName)) Or Trim(UCase(MappingsS(id))) = "ALL" Then Exit For
+                If Fields(0) = ".php" Then
+                    If Mappings.Contains(siteName.ToUpper & "__" & Fields(1)) Then
+                        id = Mappings(siteName.ToUpper & "__" & Fields(1))
+                        If Trim(UCase(MappingServers(id))) = Trim(UCase(siteName)) Or Trim(UCase(MappingServers(id))) = "ALL" Then Exit For
                         id = 0
                     End If
                 End If
@@ -217,21 +217,19 @@ Imports System.DirectoryServices
 
                 Dim ADSIEntry As String = "IIS://" & servername & "/W3SVC/" & CStr(SiteID) & "/Root"
                 Dim obEntry As New System.DirectoryServices.DirectoryEntry(ADSIEntry)
-                Dim k As PropertyValueCollection = obEntry.Properties("scriptMaps")
-                Dim id As Integer = 0
+                Dim ScriptMaps As PropertyValueCollection = obEntry.Properties("scriptMaps")
                 Dim newMaps As New ArrayList
                 Dim i As Integer
-                For i = 0 To k.Count - 1
-                    Dim qq() As String = Split(k(i), ",")
-                    If qq(0) = ".php" Then
+                For i = 0 To ScriptMaps.Count - 1
+                    Dim Fields() As String = Split(ScriptMaps(i), ",")
+                    If Fields(0) = ".php" Then
                         ' Only the path field of .php entries changes:
-                        ' ".php,C:\php\php.exe,5,GET,POST" with MappingsR(value)
+                        ' ".php,C:\php\php.exe,5,GET,POST" with MappingPaths(value)
                         ' "C:\php5\php-cgi.exe" becomes ".php,C:\php5\php-cgi.exe,5,GET,POST".
-                        qq(1) = MappingsR(value)
-                        Dim newRec As String = Join(qq, ",")
-                        newMaps.Add(newRec)
+                        Fields(1) = MappingPaths(value)
+                        newMaps.Add(Join(Fields, ","))
                     Else
-                        newMaps.Add(k(i))
+                        newMaps.Add(ScriptMaps(i))
                     End If
                 Next
 
