@@ -296,9 +296,7 @@ Public Class Newsletter
         Dim Reader As IDataReader = cmd.ExecuteReader()
 
         While Reader.Read
-            Dim n As New NewsletterEntry(CType(Reader, SqlDataReader))
-
-            Items.Enqueue(n)
+            Items.Enqueue(New NewsletterEntry(CType(Reader, SqlDataReader)))
         End While
 
         Reader.Close()
@@ -579,9 +577,9 @@ Public Class Newsletter
 
             ' Send report to admin
             If Not isTest Then
-                Dim n As Object = CreateObject("HELM.CUser")
+                Dim HelmUser As Object = CreateObject("HELM.CUser")
 
-                With n
+                With HelmUser
                     Dim userinfo As Object
                     userinfo = .SearchEx(AccNum)
 
@@ -722,7 +720,6 @@ Public Class Newsletter
         Try
             Dim cmd As SqlCommand = Connection.CreateCommand()
             Dim rs As SqlDataReader
-            Dim m As Message
 
             ' Messages with no send rows left are loaded through GetMessage, whose constructor
             ' finishes them because MsgCount is 0.
@@ -730,7 +727,7 @@ Public Class Newsletter
             rs = cmd.ExecuteReader
 
             While rs.Read
-                m = GetMessage(rs("M_ID"))
+                GetMessage(rs("M_ID"))
             End While
 
             rs.Close()

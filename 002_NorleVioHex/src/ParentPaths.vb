@@ -34,7 +34,7 @@ Imports System.Reflection
         ' DomainId and ServerName are ignored.
         If Cfg.Ver329() Then
             ' A missing value counts as "False"; only the exact string "True" reports enabled.
-            Return GetDataListValue(oWebsite.GetSiteConfigurationEx(Int32.Parse(HelmDomainId), "PARENTPATHS"), "ParentPathsEnabled", "False") = "True"
+            Return GetDataListValue(oWebsite.GetSiteConfigurationEx(HelmDomainId, "PARENTPATHS"), "ParentPathsEnabled", "False") = "True"
         End If
 
         ' DomainId is the IIS site number, so server WEB1 and site 1 give IIS://WEB1/W3SVC/1/Root.

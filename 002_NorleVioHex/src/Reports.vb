@@ -123,9 +123,9 @@ Imports System.Data.SqlClient
             ' Each comma-separated value is bound as its own parameter, @ReportItem0,
             ' @ReportItem1 and so on. Only these placeholder names are joined into the IN
             ' list, never the values. An empty string still produces one parameter holding "".
-            Dim tmparray() As String = ReportItems.Split(",")
-            Dim ParamNames(UBound(tmparray)) As String
-            For i As Integer = LBound(tmparray) To UBound(tmparray)
+            Dim ItemValues() As String = ReportItems.Split(",")
+            Dim ParamNames(UBound(ItemValues)) As String
+            For i As Integer = LBound(ItemValues) To UBound(ItemValues)
                 ParamNames(i) = "@ReportItem" & i
             Next
             ReportItems = Join(ParamNames, ",")
@@ -136,8 +136,8 @@ Imports System.Data.SqlClient
             ItemCount = 0
 
             Dim oCommand As SqlCommand = Connection.CreateCommand
-            For i As Integer = LBound(tmparray) To UBound(tmparray)
-                oCommand.Parameters.AddWithValue(ParamNames(i), tmparray(i))
+            For i As Integer = LBound(ItemValues) To UBound(ItemValues)
+                oCommand.Parameters.AddWithValue(ParamNames(i), ItemValues(i))
             Next
 
             Dim oLimit = CreateObject("HELM.CLimit")
@@ -219,9 +219,9 @@ Imports System.Data.SqlClient
         Try
             If Not ModuleAvailable("space") Then Throw New Exception("Module Unavailable")
 
-            Dim tmparray() As String = ReportItems.Split(",")
-            Dim ParamNames(UBound(tmparray)) As String
-            For i As Integer = LBound(tmparray) To UBound(tmparray)
+            Dim ItemValues() As String = ReportItems.Split(",")
+            Dim ParamNames(UBound(ItemValues)) As String
+            For i As Integer = LBound(ItemValues) To UBound(ItemValues)
                 ParamNames(i) = "@ReportItem" & i
             Next
             ReportItems = Join(ParamNames, ",")
@@ -231,8 +231,8 @@ Imports System.Data.SqlClient
             ItemCount = 0
 
             Dim oCommand As SqlCommand = Connection.CreateCommand
-            For i As Integer = LBound(tmparray) To UBound(tmparray)
-                oCommand.Parameters.AddWithValue(ParamNames(i), tmparray(i))
+            For i As Integer = LBound(ItemValues) To UBound(ItemValues)
+                oCommand.Parameters.AddWithValue(ParamNames(i), ItemValues(i))
             Next
 
             Dim oLimit = CreateObject("HELM.CLimit")
@@ -314,9 +314,9 @@ Imports System.Data.SqlClient
         Try
             If Not ModuleAvailable("space") Then Throw New Exception("Module Unavailable")
 
-            Dim tmparray() As String = ReportItems.Split(",")
-            Dim ParamNames(UBound(tmparray)) As String
-            For i As Integer = LBound(tmparray) To UBound(tmparray)
+            Dim ItemValues() As String = ReportItems.Split(",")
+            Dim ParamNames(UBound(ItemValues)) As String
+            For i As Integer = LBound(ItemValues) To UBound(ItemValues)
                 ParamNames(i) = "@ReportItem" & i
             Next
             ' The domain report has no limit lookup, so its rows carry no DiskspaceLimit
@@ -328,8 +328,8 @@ Imports System.Data.SqlClient
             ItemCount = 0
 
             Dim oCommand As SqlCommand = Connection.CreateCommand
-            For i As Integer = LBound(tmparray) To UBound(tmparray)
-                oCommand.Parameters.AddWithValue(ParamNames(i), tmparray(i))
+            For i As Integer = LBound(ItemValues) To UBound(ItemValues)
+                oCommand.Parameters.AddWithValue(ParamNames(i), ItemValues(i))
             Next
 
             ' Admin takes precedence over Reseller. Admin sees every domain, Reseller sees

@@ -253,8 +253,8 @@ Public Class SystemFunctions
                 CommandArr.Add("INSERT INTO LimitProperty (LimitPropertyName, LimitPropertyDefault, AddOnName, LimitValueType, ServiceTypeId, InterfaceId) VALUES ('MaxHexWebForwards', 0, 'Extra Web Forwarding Domain', 'Num', 3, 0)")
             End If
             Reader.Close()
-            For Each SqlCommand As String In CommandArr
-                Com.CommandText = SqlCommand
+            For Each Sql As String In CommandArr
+                Com.CommandText = Sql
                 Com.ExecuteNonQuery()
             Next
         Catch ex As Exception
