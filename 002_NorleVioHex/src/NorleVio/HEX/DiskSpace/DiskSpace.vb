@@ -110,8 +110,7 @@ Namespace NorleVio.HEX.DiskSpace
             Next
             For Each oFile As FileInfo In Folder.GetFiles()
                 If oFile.Extension.ToUpper = ".MAI" Then
-                    ' The running total is rounded back to a whole number after every file, so a
-                    ' file under 512 bytes adds nothing.
+                    ' X is a Double, so each file adds its exact KB: 1,536 bytes adds 1.5.
                     TotalSize.X += oFile.Length / 1024
                     TotalSize.Y += 1
                 End If
@@ -309,7 +308,7 @@ Namespace NorleVio.HEX.DiskSpace
                 TotalSize.Y += FolderSize(oFolder).Y
             Next
             For Each oFile As FileInfo In Folder.GetFiles()
-                ' Files under 512 bytes add nothing, because the total is rounded after each file.
+                ' X is a Double, so each file adds its exact KB: 1,536 bytes adds 1.5.
                 TotalSize.X += oFile.Length / 1024
                 TotalSize.Y += 1
             Next

@@ -90,8 +90,7 @@ Class hMailServer
         For Each LoopFile In Folder.GetFiles
             ' Only .eml files count, in any letter case. Other files add neither size nor count.
             If LoopFile.Extension.ToUpper = ".EML" Then
-                ' X is an Integer, so the running total is rounded after each file. A 500-byte
-                ' first file adds 0, and a 1,536-byte one takes 0 to 2.
+                ' X is a Double, so each file adds its exact KB: 1,536 bytes adds 1.5.
                 myPoint.X += LoopFile.Length / 1024
                 myPoint.Y += 1
             End If

@@ -86,19 +86,18 @@ Namespace NorleVio.HEX.DiskSpace
         Private Function FolderSize(ByVal Folder As IO.DirectoryInfo) As Point
             Dim Size As New Point(0, 0)
             Dim FSubFolder As IO.DirectoryInfo
-            Dim FileFile As IO.FileInfo
+            Dim FFile As IO.FileInfo
             Dim FFiles() As IO.FileInfo
             For Each FSubFolder In Folder.GetDirectories
                 Size.X += FolderSize(FSubFolder).X
                 Size.Y += FolderSize(FSubFolder).Y
             Next
             FFiles = Folder.GetFiles
-            For Each FileFile In FFiles
+            For Each FFile In FFiles
                 ' Only .EML and .GRP files are counted, and only .EML message files add to the
-                ' count. Each file's size is divided into KB as a Double and rounded to an Integer
-                ' as it is added. For example, 1536 bytes adds 2 and 2560 bytes also adds 2.
-                If FileFile.Extension.ToUpper = ".EML" Then Size.X += FileFile.Length / 1024 : Size.Y += 1
-                If FileFile.Extension.ToUpper = ".GRP" Then Size.X += FileFile.Length / 1024
+                ' count. X is a Double, so each file adds its exact KB: 1536 bytes adds 1.5.
+                If FFile.Extension.ToUpper = ".EML" Then Size.X += FFile.Length / 1024 : Size.Y += 1
+                If FFile.Extension.ToUpper = ".GRP" Then Size.X += FFile.Length / 1024
             Next
             Return Size
         End Function

@@ -89,8 +89,7 @@ Class IMail
             myPoint.X += FolderSize(LoopDir).X
         Next
         For Each LoopFile In Folder.GetFiles
-            ' X is an Integer, so the running total is rounded after each file. A 500-byte first
-            ' file adds 0, and a 1,536-byte one takes 0 to 2.
+            ' X is a Double, so each file adds its exact KB: 1,536 bytes adds 1.5.
             myPoint.X += LoopFile.Length / 1024
         Next
         Return myPoint

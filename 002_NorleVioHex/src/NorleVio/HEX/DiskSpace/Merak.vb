@@ -69,13 +69,13 @@ Namespace NorleVio.HEX.DiskSpace
                             If MailDirInfo.Exists Then
 
                                 ' POP3 Account has Mail Dir
-                                Dim s As Point = FolderSize(MailDirInfo)
+                                Dim DirSpace As Point = FolderSize(MailDirInfo)
 
-                                DomainMailSpace.X += s.X
-                                DomainMailSpace.Y += s.Y
+                                DomainMailSpace.X += DirSpace.X
+                                DomainMailSpace.Y += DirSpace.Y
 
-                                AccountSpace.X += s.X
-                                AccountSpace.Y += s.Y
+                                AccountSpace.X += DirSpace.X
+                                AccountSpace.Y += DirSpace.Y
 
                                 InsertIt = True
                                 AccountHasDir = True
