@@ -66,44 +66,44 @@ Public Class Newsletter
     Public Sub BuildSubsForUser(ByVal UserAccNum As String)
         Dim AboveUsers As Object = CreateObject("HELM.CUser")
         Dim rs As Object
-        Dim rstab As SqlDataReader
+        Dim NewsReader As SqlDataReader
         Dim cmd As SqlCommand
         Dim cmd2 As SqlCommand
         Dim cnA As SqlConnection
-        Dim newstab As Object
+        Dim ResellerAccNum As Object
 
         With AboveUsers
             rs = .SearchEx(UserAccNum)
-            newstab = rs("ResellerAccountNumber").Value
+            ResellerAccNum = rs("ResellerAccountNumber").Value
         End With
 
         ' A user with no reseller, whether NULL or empty, gets ADMIN's newsletters.
-        If TypeOf (newstab) Is DBNull Then newstab = "ADMIN"
-        If newstab = "" Then newstab = "ADMIN"
+        If TypeOf (ResellerAccNum) Is DBNull Then ResellerAccNum = "ADMIN"
+        If ResellerAccNum = "" Then ResellerAccNum = "ADMIN"
 
         ' A second connection is needed because the reader on Connection stays open while the
         ' inner commands run.
         cnA = HexObj.Cfg.NewConnection
         cmd = Connection.CreateCommand()
 
-        AddParameter(cmd, "@AccNum", newstab)
+        AddParameter(cmd, "@AccNum", ResellerAccNum)
         cmd.CommandText = "SELECT * FROM Hex_Newsletters WHERE N_AccNum=@AccNum"
-        rstab = cmd.ExecuteReader
+        NewsReader = cmd.ExecuteReader
 
-        While rstab.Read
+        While NewsReader.Read
             cmd2 = cnA.CreateCommand
             AddParameter(cmd2, "@UserAccNum", UserAccNum)
-            AddParameter(cmd2, "@ID", rstab("N_ID"))
+            AddParameter(cmd2, "@ID", NewsReader("N_ID"))
             cmd2.CommandText = "SELECT COUNT(*) FROM Hex_Subscriptions WHERE S_AccNum=@UserAccNum AND S_ID=@ID"
             ' Only missing subscriptions are added, so existing choices are kept and repeated
             ' calls add no duplicates.
             If cmd2.ExecuteScalar = 0 Then
-                cmd2.CommandText = "INSERT INTO Hex_Subscriptions (S_ID, S_AccNum, S_Mail, S_Msg) VALUES (@ID,@UserAccNum," & OneOrZero(rstab("N_Mail")) & "," & OneOrZero(rstab("N_Msg")) & ")"
+                cmd2.CommandText = "INSERT INTO Hex_Subscriptions (S_ID, S_AccNum, S_Mail, S_Msg) VALUES (@ID,@UserAccNum," & OneOrZero(NewsReader("N_Mail")) & "," & OneOrZero(NewsReader("N_Msg")) & ")"
                 cmd2.ExecuteNonQuery()
             End If
         End While
 
-        rstab.Close()
+        NewsReader.Close()
         rs.Close()
 
         cnA.Close()
