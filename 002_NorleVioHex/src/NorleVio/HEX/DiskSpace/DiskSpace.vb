@@ -40,12 +40,12 @@ Namespace NorleVio.HEX.DiskSpace
             Dim subTotal As New Point
             Dim ItemTotal As Point
             If Config.TheLicence.ModuleAvailable("space_me") Then
-                Dim oAcountList As Object
-                oAcountList = oMailAccounts.SearchPOP3AccountEx(, DomainId.ToString)
+                Dim oAccountList As Object
+                oAccountList = oMailAccounts.SearchPOP3AccountEx(, DomainId.ToString)
                 Dim i As Integer
                 ' The account list is a cursor and fields are read from the current record, so
                 ' MoveNext must stay the last step of each pass.
-                For i = 1 To oAcountList.RecordCount
+                For i = 1 To oAccountList.RecordCount
                     ItemTotal = New Point
                     Dim AccessPathIndex As Integer
                     ' Only the first five roots are searched and blank ones are skipped. A mailbox
@@ -53,7 +53,7 @@ Namespace NorleVio.HEX.DiskSpace
                     ' domain total.
                     For AccessPathIndex = 0 To 4
                         If Dirs(AccessPathIndex).Trim.Length > 0 Then
-                            Dim oAccessPath As New DirectoryInfo(EnsureSlash(Dirs(AccessPathIndex)) & DomainName & "\MAILROOT\" & oAcountList("POP3Username").Value & "\")
+                            Dim oAccessPath As New DirectoryInfo(EnsureSlash(Dirs(AccessPathIndex)) & DomainName & "\MAILROOT\" & oAccountList("POP3Username").Value & "\")
                             If oAccessPath.Exists Then
                                 Dim TempSize As Point = FolderSize(oAccessPath)
                                 subTotal.X += TempSize.X
@@ -73,16 +73,16 @@ Namespace NorleVio.HEX.DiskSpace
                         ' Appending an empty string turns Nothing into "", so no parameter value
                         ' is Nothing.
                         InsertCommand.Parameters.AddWithValue("@DomainName", DomainName & "")
-                        InsertCommand.Parameters.AddWithValue("@ItemId", oAcountList("POP3AccountId").Value & "")
-                        InsertCommand.Parameters.AddWithValue("@ItemTitle", oAcountList("POP3UserName").Value & "")
+                        InsertCommand.Parameters.AddWithValue("@ItemId", oAccountList("POP3AccountId").Value & "")
+                        InsertCommand.Parameters.AddWithValue("@ItemTitle", oAccountList("POP3UserName").Value & "")
                         InsertCommand.Parameters.AddWithValue("@Size", ItemTotal.X)
                         InsertCommand.Parameters.AddWithValue("@Count", ItemTotal.Y)
                         InsertCommand.ExecuteNonQuery()
                         InsertCommand.Parameters.Clear()
                     End If
-                    oAcountList.MoveNext()
+                    oAccountList.MoveNext()
                 Next
-                oAcountList.Close()
+                oAccountList.Close()
                 If BreakdownType = dBreakdownType.STANDARD Then
                     ' In the total row the item id and title are empty and the count is fixed at
                     ' 0. Only the size is recorded.
@@ -247,18 +247,18 @@ Namespace NorleVio.HEX.DiskSpace
             Dim subTotal As New Point
             Dim ItemTotal As Point
             If Config.TheLicence.ModuleAvailable("space_md") Then
-                Dim oAcountList As Object
-                oAcountList = oMailAccounts.SearchPOP3AccountEx(, DomainId.ToString)
+                Dim oAccountList As Object
+                oAccountList = oMailAccounts.SearchPOP3AccountEx(, DomainId.ToString)
                 Dim i As Integer
                 ' As above, the cursor must advance only at the end of each pass.
-                For i = 1 To oAcountList.RecordCount
+                For i = 1 To oAccountList.RecordCount
                     ItemTotal = New Point
                     Dim AccessPathIndex As Integer
                     For AccessPathIndex = 0 To 4
                         If Dirs(AccessPathIndex).Trim.Length > 0 Then
                             ' This server has no MAILROOT level between the domain and the user
                             ' folder.
-                            Dim oAccessPath As New DirectoryInfo(EnsureSlash(Dirs(AccessPathIndex)) & DomainName & "\" & oAcountList("POP3Username").Value & "\")
+                            Dim oAccessPath As New DirectoryInfo(EnsureSlash(Dirs(AccessPathIndex)) & DomainName & "\" & oAccountList("POP3Username").Value & "\")
                             If oAccessPath.Exists Then
                                 Dim TempSize As Point = FolderSize(oAccessPath)
                                 subTotal.X += TempSize.X
@@ -274,16 +274,16 @@ Namespace NorleVio.HEX.DiskSpace
                         InsertCommand.Parameters.Clear()
                         InsertCommand.Parameters.AddWithValue("@PackageId", PackageId)
                         InsertCommand.Parameters.AddWithValue("@DomainName", DomainName & "")
-                        InsertCommand.Parameters.AddWithValue("@ItemId", oAcountList("POP3AccountId").Value & "")
-                        InsertCommand.Parameters.AddWithValue("@ItemTitle", oAcountList("POP3UserName").Value & "")
+                        InsertCommand.Parameters.AddWithValue("@ItemId", oAccountList("POP3AccountId").Value & "")
+                        InsertCommand.Parameters.AddWithValue("@ItemTitle", oAccountList("POP3UserName").Value & "")
                         InsertCommand.Parameters.AddWithValue("@Size", ItemTotal.X)
                         InsertCommand.Parameters.AddWithValue("@Count", ItemTotal.Y)
                         InsertCommand.ExecuteNonQuery()
                         InsertCommand.Parameters.Clear()
                     End If
-                    oAcountList.MoveNext()
+                    oAccountList.MoveNext()
                 Next
-                oAcountList.Close()
+                oAccountList.Close()
                 If BreakdownType = dBreakdownType.STANDARD Then
                     InsertCommand.CommandText = "INSERT INTO Hex_DiskSpace (D_PackageId, D_DomainName, D_ItemType, D_ItemId, D_ItemTitle, D_Size, D_Count, D_AddOn) VALUES (@PackageId,@DomainName,'mail','','',@Size,0,1)"
                     InsertCommand.Parameters.Clear()
