@@ -1013,8 +1013,6 @@ Imports System.IO
         End Select
     End Function
 
-    'allocation
-
     Private Class ServiceObj
 
         Public ServiceSet As DiskSpaceServiceSet
@@ -1083,8 +1081,8 @@ Imports System.IO
                     ServiceType = "mail"
                     Available = Lic.ModuleAvailable("space_hmail")
                 Case "50"
-                    Dim c As Object = CreateObject("HELM.CService")
-                    Dim Res As Object = c.SearchEx(ID)
+                    Dim HelmService As Object = CreateObject("HELM.CService")
+                    Dim Res As Object = HelmService.SearchEx(ID)
                     Select Case Integer.Parse(Res("ServiceTypeId").Value)
                         Case 2
                             ServiceType = "mail"
@@ -1121,17 +1119,17 @@ Imports System.IO
             XmlDoc.LoadXml("<diskspace />")
             Dim EnabledSets As XmlElement = XmlDoc.CreateElement("enabled")
             Dim DisabledSets As XmlElement
-            Dim Enabled As XmlElement
+            Dim SetElement As XmlElement
             Dim SetObj As DiskSpaceServiceSet
             For Each SetObj In EnabledServiceSets.Values
-                Enabled = SetObj.GetXML(XmlDoc)
-                If Not Enabled Is Nothing Then EnabledSets.AppendChild(Enabled)
+                SetElement = SetObj.GetXML(XmlDoc)
+                If Not SetElement Is Nothing Then EnabledSets.AppendChild(SetElement)
             Next SetObj
 
             DisabledSets = XmlDoc.CreateElement("disabled")
             For Each SetObj In DisabledServiceSets.Values
-                Enabled = SetObj.GetXML(XmlDoc)
-                If Not Enabled Is Nothing Then DisabledSets.AppendChild(Enabled)
+                SetElement = SetObj.GetXML(XmlDoc)
+                If Not SetElement Is Nothing Then DisabledSets.AppendChild(SetElement)
             Next SetObj
             Dim Settings As XmlElement = XmlDoc.CreateElement("settings")
             Settings.SetAttribute("breakdown", BreakdownType)

@@ -34,16 +34,16 @@ Public Class DiskSpaceServiceSet
     ''' <summary>
     ''' Removing a key that is not present does nothing.
     ''' </summary>
-    Function Remove(ByVal Key As Integer)
+    Sub Remove(ByVal Key As Integer)
         Services.Remove(Key)
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Throws if the key already exists; remove it first to replace a service.
     ''' </summary>
-    Function Add(ByVal Key As Integer, ByVal Service As iDiskSpace)
+    Sub Add(ByVal Key As Integer, ByVal Service As iDiskSpace)
         Services.Add(Key, Service)
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Returns Nothing when the key is absent.

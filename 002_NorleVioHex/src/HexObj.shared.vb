@@ -97,7 +97,7 @@ Public MustInherit Class HexObj
     ''' reads sit outside the Try, so a missing key throws from here. A failed write throws a new
     ''' exception carrying the original text.
     ''' </summary>
-    Protected Function WriteError(ByVal E As Exception)
+    Protected Sub WriteError(ByVal E As Exception)
         Dim masterkey As RegistryKey
         Dim softwarekey As RegistryKey
         Dim hexkey As RegistryKey
@@ -116,7 +116,7 @@ Public MustInherit Class HexObj
         Catch
             Throw New Exception(E.ToString)
         End Try
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Needs Cfg and its licence to be loaded.
