@@ -28,7 +28,7 @@ Public Class LogFiles
         Dim Website As Object
         Dim DomainId As Integer
         Dim LogPath As String
-        Dim sp As SetACL
+        Dim Acl As SetACL
 
         'Get list of domains
         Domain = CreateObject("HELM.CDomain")
@@ -45,14 +45,14 @@ Public Class LogFiles
 
             ' Each log path gets its own SetACL object. The second Run reuses the path and flags
             ' set here and changes only the action.
-            sp = New SetACLClass
-            sp.SetObject(LogPath, 1)
-            sp.SetAction(64)
-            sp.SetObjectFlags(1, 0, False, False)
-            sp.Run()
+            Acl = New SetACLClass
+            Acl.SetObject(LogPath, 1)
+            Acl.SetAction(64)
+            Acl.SetObjectFlags(1, 0, False, False)
+            Acl.Run()
 
-            sp.SetAction(128)
-            sp.Run()
+            Acl.SetAction(128)
+            Acl.Run()
 
             Domains.MoveNext()
         Loop
